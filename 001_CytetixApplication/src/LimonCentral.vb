@@ -99,6 +99,99 @@ Partial Public Class LimonCentral
 
 #End Region
 
+#Region "Constructeur"
+
+    Public Sub New(ByVal Rb As ResultBuffer)
+        ColParams = New Dictionary(Of String, Object)
+        ColElLFfoul = New Dictionary(Of Integer, Object)
+        dbColMarchLgfoul = New DBObjectCollection
+        colVD = New Dictionary(Of Point3d, Point3d)
+        Col_Jig = New DBObjectCollection
+
+        Doc = Autodesk.AutoCAD.ApplicationServices.Application.DocumentManager.MdiActiveDocument
+        DataBd = Doc.Database
+        Ed = Doc.Editor
+        TransManager = DataBd.TransactionManager
+        Trans = TransManager.StartTransaction()
+        Using Trans
+            blcTab = Trans.GetObject(DataBd.BlockTableId, OpenMode.ForRead)
+            BlcTabRec = Trans.GetObject(blcTab(BlockTableRecord.ModelSpace), OpenMode.ForWrite)
+
+            'Paramètres, ligne de foulée et marches de la vue de dessus
+            LitResultBuffer(Rb)
+            Prof_Ht = ColParams("S_LIM_PROF_HT")
+            Prof_Lg = ColParams("S_LIM_PROF_LG")
+            Ep_Tole = ColParams("S_LIM_EP_TOLE")
+            Raid_Coef = ColParams("S_LIM_RAID_COEF")
+            Hauteur_Marche = ColParams("S_LIM_HT_MAR")
+
+            LfFoulExplode = New DBObjectCollection
+            LgFoul.Explode(LfFoulExplode)
+            NbTotSeg = LfFoulExplode.Count
+            TriMarche(SelMarchVueDessus, LgFoul)
+            CalculGiron(SelMarchVueDessus, LgFoul, Trans)
+            CalculNBMarche()
+
+            'Développé du limon
+            Pt_base2d = New Point2d(Pt_Base.X, Pt_Base.Y)
+            Lg_SousMarches = Dessine_Ligne_Sous_Marches(Trans, BlcTabRec, NbMarche, Pt_Base, Giron, ColParams)
+            Pt_Fin = Lg_SousMarches.EndPoint
+            Poly_Marches_ID = Dessine_Marches()
+            Lg_Sol_ID = Dessine_Ligne_Sol(Trans, BlcTabRec, Pt_Base, Pt_Fin)
+            Lg_Sol_JEU_ID = Dessine_Ligne_Sol_JEU(Trans, BlcTabRec, ColParams, Trans.GetObject(Lg_Sol_ID, OpenMode.ForRead))
+            Lg_SousMarchesJEU_ID = Dessine_Ligne_Sous_Marches_Jeu(Trans, BlcTabRec, Pt_Base, ColParams, Lg_SousMarches)
+
+            ColLgFlPtsOrdo = OrdonnePoint()
+            CalculElemLFFoul()
+            DessinLgChangeDirection()
+            CalculToles()
+            Dessine_Platine_Basse()
+            If ColParams("S_FIX_PLT_HT_FLG-2") = 1 Then Dessine_Platine_Haute()
+            Dessine_Raidisseur()
+            Dessine_Gabarit_Roulage()
+            Dim ExtMaxLimExt, ExtMaxJoueSup, ExtMaxLimInt, ExtMaxJoueInf, ExtMaxRaid, ExtMaxGabExt, ExtMaxGabInt As Double
+            CalculEmcombreAllObject(ExtMaxLimExt, ExtMaxJoueSup, ExtMaxLimInt, ExtMaxJoueInf, ExtMaxRaid, ExtMaxGabExt, ExtMaxGabInt)
+            DeplaceToles(ExtMaxLimExt, ExtMaxJoueSup, ExtMaxLimInt, ExtMaxJoueInf, ExtMaxRaid, ExtMaxGabExt, ExtMaxGabInt)
+
+            'Vue de dessus, marches en coupe et supports dépliés
+            Dessine_Vue_Dessus()
+            ColSupportDep = GestSupportDéplié(GestSupportVC(GestMarchesVC(), Trans.GetObject(Lg_SousMarchesJEU_ID, OpenMode.ForRead)))
+            PlaceTourneSupportDéplié(ColSupportDep)
+
+            'Insertion : le jig montre les courbes que DeplaceRetourne déplace
+            For Each Id As ObjectId In {Lg_Sol_ID, Lg_Sol_JEU_ID, Lg_SousMarchesJEU_ID, Poly_Marches_ID}
+                Col_Jig.Add(Trans.GetObject(Id, OpenMode.ForRead))
+            Next
+            For Each Pl As Polyline In {Platine_Basse_EL, Platine_Basse_VD, Platine_Haute_EL, Platine_Haute_VD}
+                If Pl IsNot Nothing Then Col_Jig.Add(Pl)
+            Next
+            For Each Elem As Object In ColElLFfoul.Values
+                Col_Jig.Add(Trans.GetObject(Elem.Lg_Fin, OpenMode.ForRead))
+                If TypeOf Elem Is ArcFl Then
+                    For Each Cur As Curve In {Elem.Gab_RoulageExt, Elem.Gab_RoulageInt, Elem.ToleInf, Elem.ToleSup, Elem.Pl_00, Elem.PL_10, Elem.Raid_PL,
+                                              Elem.offset10_LG_DR_Dep, Elem.offset10_LG_GC_Dep, Elem.offset00_LG_DR_Dep, Elem.offset00_LG_GC_Dep}
+                        Col_Jig.Add(Cur)
+                    Next
+                End If
+            Next
+            For Each Cur As Curve In dbColMarchLgfoul
+                If Not Foul.Equals(Cur) Then Col_Jig.Add(Cur)
+            Next
+            For Each Support As Ces_SupportMarcheDépliée In ColSupportDep.Values
+                If Support.Ordre <> Ordre.Palier Then Col_Jig.Add(Support.Pl_Sup_Dépliée)
+                Col_Jig.Add(Support.Pl_MarcheVC)
+            Next
+
+            Dim Res As PromptPointResult = New Ces_DrawJig_Insertion(Col_Jig).StartJig()
+            If Res.Status = PromptStatus.OK Then
+                RetourRB = DeplaceRetourne(Res.Value)
+                Trans.Commit()
+            End If
+        End Using
+    End Sub
+
+#End Region
+
 #Region "Vue en coupe, traitement en partie profil"
 
 #Region "Fonctions"

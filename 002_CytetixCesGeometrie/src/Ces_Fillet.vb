@@ -49,8 +49,8 @@ Public Class Ces_Fillet
 
                 Dim e1 As Entity
                 Dim e2 As Entity
-                e1 = TryCast(acTrans.GetObject(id1, OpenMode.ForRead), Entity)
-                e2 = TryCast(acTrans.GetObject(id2, OpenMode.ForRead), Entity)
+                e1 = TryCast(acTrans.GetObject(id1, OpenMode.ForWrite), Entity)
+                e2 = TryCast(acTrans.GetObject(id2, OpenMode.ForWrite), Entity)
 
 
                 Dim L1 As Line
