@@ -35,6 +35,9 @@ Partial Public Class Host
         Next
     End Sub
 
+    ' What the last LISP call returned (Nothing for nil).
+    Public Property LastResult As Object
+
     Public ReadOnly Property Database As Database
         Get
             Return Document.Database
@@ -182,6 +185,7 @@ Partial Public Class Host
         Dim result As Object
         Try
             result = Invoke(method, {args})
+            LastResult = result
         Catch ex As TargetInvocationException
             _out.WriteLine("; error: " & ex.InnerException.GetType().FullName & ": " & ex.InnerException.Message & If(Environment.GetEnvironmentVariable("ACAD_TRACE") IsNot Nothing, ex.InnerException.StackTrace, ""))
             Return

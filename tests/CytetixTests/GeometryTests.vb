@@ -112,9 +112,10 @@ Public Class GeometryTests
         old.Vertices.Add(New KeyValuePair(Of Point3d, Double)(P(0, 0), 1))
         old.Vertices.Add(New KeyValuePair(Of Point3d, Double)(P(10, 0), 1))
         Using tr = db.TransactionManager.StartTransaction()
-            Dim id = CType(tr.GetObject(db.CurrentSpaceId, DatabaseServices.OpenMode.ForWrite), BlockTableRecord).AppendEntity(old)
+            Dim id = CType(tr.GetObject(db.CurrentSpaceId, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForWrite), BlockTableRecord).AppendEntity(old)
             Dim pl = Ces_Polyline.ConvertPoly(old)
-            Assert.Same(pl, tr.GetObject(id, DatabaseServices.OpenMode.ForRead))
+            Assert.Equal(id, pl.ObjectId)
+            Assert.Same(pl, db.ModelSpaceEntities.Single())
             Assert.True(pl.Closed)
             Assert.Equal(10 * Math.PI, pl.Length, 9) ' two half circles
             Assert.Same(pl, Ces_Polyline.ConvertPoly(pl))
@@ -154,7 +155,7 @@ Public Class GeometryTests
     End Sub
 
     ' Line: left of its direction; Arc: radius + d; Polyline: right of its direction (a clockwise
-    ' plate shrinks, a counterclockwise one grows).
+    ' plate shrinks, its clockwise arc too; a counterclockwise one grows).
     <Fact>
     Public Sub Offsets_TakeTheSideEachCurveKindUses()
         Dim l As New Line(P(0, 0), P(10, 0))
@@ -163,8 +164,8 @@ Public Class GeometryTests
         Dim a As New Arc(P(0, 0), New Vector3d(0, 0, -1), 5, 0, 1)
         Assert.Equal(7, CType(a.GetOffsetCurves(2)(0), Arc).Radius)
         Assert.Equal(0, a.GetOffsetCurves(-5).Count)
-        Dim cw = CType(Pl(True, 0, 0, 0, 0, 10, 0, 10, 10, 0, 10, 0, 0).GetOffsetCurves(1)(0), Entity).GeometricExtents
-        Eq(P(1, 1), cw.MinPoint) : Eq(P(9, 9), cw.MaxPoint)
+        Dim cw = CType(Pl(True, 0, 0, 0, 0, 10, 0, 10, 10, 0, 10, 0, -1).GetOffsetCurves(1)(0), Entity).GeometricExtents
+        Eq(P(1, -4), cw.MinPoint) : Eq(P(9, 9), cw.MaxPoint)
         Dim ccw = CType(Pl(True, 0, 0, 0, 10, 0, 0, 10, 10, 0, 0, 10, 0).GetOffsetCurves(1)(0), Entity).GeometricExtents
         Eq(P(-1, -1), ccw.MinPoint) : Eq(P(11, 11), ccw.MaxPoint)
     End Sub
@@ -229,13 +230,13 @@ Public Class GeometryTests
         Assert.Equal(5 + 2.5 * Math.PI, parts(1).Length, 9)
         parts(0).ReverseCurve()
         parts(1).JoinEntities({parts(2), parts(0)})
-        Assert.Equal(5, parts(1).NumberOfVertices)
+        Assert.Equal(6, parts(1).NumberOfVertices) ' the two cut points stay as vertices
         Eq(P(0, 0), parts(1).StartPoint)
         Assert.Equal(outline.Length, parts(1).Length, 9)
         Assert.Throws(Of Autodesk.AutoCAD.Runtime.Exception)(Sub() parts(1).JoinEntities({New Line(P(50, 50), P(60, 60))}))
         ' A closed outline split at two points: two pieces, the second running on past its first vertex.
         Dim square = Pl(True, 0, 0, 0, 10, 0, 0, 10, 10, 0, 0, 10, 0).GetSplitCurves(New Point3dCollection({P(10, 5), P(5, 0)}))
-        Assert.Equal({15.0, 25.0}, square.Cast(Of Polyline)().Select(Function(s) Math.Round(s.Length, 9)))
+        Assert.Equal({10.0, 30.0}, square.Cast(Of Polyline)().Select(Function(s) Math.Round(s.Length, 9)))
         Eq(P(5, 0), CType(square(1), Curve).EndPoint)
     End Sub
 End Class
