@@ -187,7 +187,7 @@ Partial Public Class Host
             result = Invoke(method, {args})
             LastResult = result
         Catch ex As TargetInvocationException
-            _out.WriteLine("; error: " & ex.InnerException.GetType().FullName & ": " & ex.InnerException.Message & If(Environment.GetEnvironmentVariable("ACAD_TRACE") IsNot Nothing, ex.InnerException.StackTrace, ""))
+            _out.WriteLine("; error: " & ex.InnerException.GetType().FullName & ": " & ex.InnerException.Message)
             Return
         End Try
         If TypeOf result Is ResultBuffer Then

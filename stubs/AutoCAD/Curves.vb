@@ -137,7 +137,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     End Class
 
     Partial Public MustInherit Class Curve
-        Private Const TwoPi As Double = 2 * Math.PI
+        Friend Const TwoPi As Double = 2 * Math.PI
 
         Private ReadOnly Property IsClosed As Boolean
             Get
@@ -243,7 +243,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             If s.Count = 0 Then Throw New Runtime.Exception(Runtime.ErrorStatus.InvalidInput)
             If TypeOf Me Is Line Then
                 key = If(s(0).Length = 0, 0, value / s(0).Length)
-            ElseIf s(0).IsArc AndAlso s.Count = 1 AndAlso Not TypeOf Me Is Polyline AndAlso Not TypeOf Me Is Polyline2d Then
+            ElseIf TypeOf Me Is Arc OrElse TypeOf Me Is Circle Then
                 If value < s(0).A0 - Seg.Eps Then value += TwoPi
                 key = (value - s(0).A0) / s(0).Sw
             End If
@@ -470,8 +470,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Next
             Return pl
         End Function
-
-        Private Const TwoPi As Double = 2 * Math.PI
 
         ' Appends each Line, Arc or Polyline whose end meets this polyline's end (or prepends it where
         ' it meets the start), reversed as needed, until none is left; one that never meets throws.

@@ -4,6 +4,7 @@ Imports System.IO
 Imports AcadConsole
 Imports Cytetix.Application
 
+' Every test class sets or reads AutoCAD's one active document: they run one after another.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 Public Class LimonCentralTests
