@@ -133,6 +133,7 @@ Partial Public Class LimonCentral
             CalculNBMarche()
 
             'Développé du limon
+            Pt_Base = Point3d.Origin
             Pt_base2d = New Point2d(Pt_Base.X, Pt_Base.Y)
             Lg_SousMarches = Dessine_Ligne_Sous_Marches(Trans, BlcTabRec, NbMarche, Pt_Base, Giron, ColParams)
             Pt_Fin = Lg_SousMarches.EndPoint

@@ -100,12 +100,6 @@ Namespace Autodesk.AutoCAD.ApplicationServices
         Public Shared Sub SetSystemVariable(name As String, value As Object)
             SystemVariables(name) = value
         End Sub
-
-        Public Shared Function GetSystemVariable(name As String) As Object
-            Dim value As Object = Nothing
-            SystemVariables.TryGetValue(name, value)
-            Return value
-        End Function
     End Class
 
     Public Class DocumentCollection
@@ -206,7 +200,6 @@ Namespace Autodesk.AutoCAD.EditorInput
 
     Public Class PromptResult
         Public Property Status As PromptStatus
-        Public Property StringResult As String
     End Class
 
     Public Class PromptDoubleResult
@@ -219,7 +212,6 @@ Namespace Autodesk.AutoCAD.EditorInput
         Inherits PromptResult
 
         Public Property ObjectId As ObjectId
-        Public Property PickedPoint As Point3d
     End Class
 
     Public Class PromptPointResult
@@ -389,7 +381,7 @@ Namespace Autodesk.AutoCAD.EditorInput
                     Output.WriteLine("Nothing selected.")
                     Continue Do
                 End If
-                Return New PromptEntityResult With {.Status = PromptStatus.OK, .ObjectId = id, .PickedPoint = p}
+                Return New PromptEntityResult With {.Status = PromptStatus.OK, .ObjectId = id}
             Loop
         End Function
 

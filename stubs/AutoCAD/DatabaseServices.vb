@@ -153,9 +153,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public Sub UpgradeOpen()
         End Sub
 
-        Public Sub DowngradeOpen()
-        End Sub
-
         Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
     End Class
@@ -625,9 +622,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public Sub New()
         End Sub
 
-        Public Sub New(vertices As Integer)
-        End Sub
-
         Protected Overrides Sub CopyState()
             Vertices = New List(Of Vertex)(Vertices)
         End Sub
@@ -649,10 +643,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
         Public Sub AddVertexAt(index As Integer, pt As Point2d, bulge As Double, startWidth As Double, endWidth As Double)
             Vertices.Insert(index, New Vertex With {.Point = pt, .Bulge = bulge, .StartWidth = startWidth, .EndWidth = endWidth})
-        End Sub
-
-        Public Sub RemoveVertexAt(index As Integer)
-            Vertices.RemoveAt(index)
         End Sub
 
         Public Sub SetPointAt(index As Integer, pt As Point2d)
@@ -812,7 +802,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Implements IEnumerable
 
         Public Const ModelSpace As String = "*Model_Space"
-        Public Const PaperSpace As String = "*Paper_Space"
 
         Friend ReadOnly Entities As New List(Of ObjectId)
 
@@ -925,12 +914,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             _db.CurrentTransaction = t
             Return t
         End Function
-
-        Public ReadOnly Property TopTransaction As Transaction
-            Get
-                Return _db.CurrentTransaction
-            End Get
-        End Property
     End Class
 
     ' Commit keeps what was appended and changed; Dispose without Commit takes it all back.
