@@ -185,72 +185,11 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     End Class
 
     Public Class DBObjectCollection
-        Implements IEnumerable
-
-        Private ReadOnly _items As New List(Of DBObject)
-
-        Public Function Add(value As DBObject) As Integer
-            _items.Add(value)
-            Return _items.Count - 1
-        End Function
-
-        Default Public Property Item(index As Integer) As DBObject
-            Get
-                Return _items(index)
-            End Get
-            Set(value As DBObject)
-                _items(index) = value
-            End Set
-        End Property
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return _items.Count
-            End Get
-        End Property
-
-        Public Sub Clear()
-            _items.Clear()
-        End Sub
-
-        Public Sub Remove(value As DBObject)
-            _items.Remove(value)
-        End Sub
-
-        Public Function Contains(value As DBObject) As Boolean
-            Return _items.Contains(value)
-        End Function
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return _items.GetEnumerator()
-        End Function
+        Inherits ObjectModel.Collection(Of DBObject)
     End Class
 
     Public Class ObjectIdCollection
-        Implements IEnumerable
-
-        Private ReadOnly _items As New List(Of ObjectId)
-
-        Public Function Add(value As ObjectId) As Integer
-            _items.Add(value)
-            Return _items.Count - 1
-        End Function
-
-        Default Public ReadOnly Property Item(index As Integer) As ObjectId
-            Get
-                Return _items(index)
-            End Get
-        End Property
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return _items.Count
-            End Get
-        End Property
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return _items.GetEnumerator()
-        End Function
+        Inherits ObjectModel.Collection(Of ObjectId)
     End Class
 
 #Region "Entities other than curves"

@@ -34,27 +34,13 @@ Namespace Autodesk.AutoCAD.Geometry
     End Class
 
     Public Structure Point3d
-        Private ReadOnly _x, _y, _z As Double
-
         Public Sub New(x As Double, y As Double, z As Double)
             _x = x : _y = y : _z = z
         End Sub
 
         Public ReadOnly Property X As Double
-            Get
-                Return _x
-            End Get
-        End Property
         Public ReadOnly Property Y As Double
-            Get
-                Return _y
-            End Get
-        End Property
         Public ReadOnly Property Z As Double
-            Get
-                Return _z
-            End Get
-        End Property
 
         Public Shared ReadOnly Property Origin As Point3d
             Get
@@ -130,22 +116,12 @@ Namespace Autodesk.AutoCAD.Geometry
     End Structure
 
     Public Structure Point2d
-        Private ReadOnly _x, _y As Double
-
         Public Sub New(x As Double, y As Double)
             _x = x : _y = y
         End Sub
 
         Public ReadOnly Property X As Double
-            Get
-                Return _x
-            End Get
-        End Property
         Public ReadOnly Property Y As Double
-            Get
-                Return _y
-            End Get
-        End Property
 
         Public Function GetVectorTo(p As Point2d) As Vector2d
             Return New Vector2d(p._x - _x, p._y - _y)
@@ -181,27 +157,13 @@ Namespace Autodesk.AutoCAD.Geometry
     End Structure
 
     Public Structure Vector3d
-        Private ReadOnly _x, _y, _z As Double
-
         Public Sub New(x As Double, y As Double, z As Double)
             _x = x : _y = y : _z = z
         End Sub
 
         Public ReadOnly Property X As Double
-            Get
-                Return _x
-            End Get
-        End Property
         Public ReadOnly Property Y As Double
-            Get
-                Return _y
-            End Get
-        End Property
         Public ReadOnly Property Z As Double
-            Get
-                Return _z
-            End Get
-        End Property
 
         Public Shared ReadOnly Property XAxis As Vector3d
             Get
@@ -309,22 +271,12 @@ Namespace Autodesk.AutoCAD.Geometry
     End Structure
 
     Public Structure Vector2d
-        Private ReadOnly _x, _y As Double
-
         Public Sub New(x As Double, y As Double)
             _x = x : _y = y
         End Sub
 
         Public ReadOnly Property X As Double
-            Get
-                Return _x
-            End Get
-        End Property
         Public ReadOnly Property Y As Double
-            Get
-                Return _y
-            End Get
-        End Property
 
         Public ReadOnly Property Length As Double
             Get
@@ -656,69 +608,14 @@ Namespace Autodesk.AutoCAD.Geometry
     End Class
 
     Public Class Point3dCollection
-        Implements IEnumerable(Of Point3d)
-
-        Private ReadOnly _items As New List(Of Point3d)
+        Inherits ObjectModel.Collection(Of Point3d)
 
         Public Sub New()
         End Sub
 
         Public Sub New(points() As Point3d)
-            _items.AddRange(points)
+            MyBase.New(points.ToList())
         End Sub
-
-        Public Function Add(p As Point3d) As Integer
-            _items.Add(p)
-            Return _items.Count - 1
-        End Function
-
-        Default Public Property Item(index As Integer) As Point3d
-            Get
-                Return _items(index)
-            End Get
-            Set(value As Point3d)
-                _items(index) = value
-            End Set
-        End Property
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return _items.Count
-            End Get
-        End Property
-
-        Public Sub Clear()
-            _items.Clear()
-        End Sub
-
-        ' Contains, IndexOf and Remove match exactly (Equals).
-        Public Function Contains(p As Point3d) As Boolean
-            Return _items.Contains(p)
-        End Function
-
-        Public Function IndexOf(p As Point3d) As Integer
-            Return _items.IndexOf(p)
-        End Function
-
-        Public Sub Remove(p As Point3d)
-            _items.Remove(p)
-        End Sub
-
-        Public Sub RemoveAt(index As Integer)
-            _items.RemoveAt(index)
-        End Sub
-
-        Public Sub Insert(index As Integer, p As Point3d)
-            _items.Insert(index, p)
-        End Sub
-
-        Public Function GetEnumerator() As IEnumerator(Of Point3d) Implements IEnumerable(Of Point3d).GetEnumerator
-            Return _items.GetEnumerator()
-        End Function
-
-        Private Function GetEnumeratorUntyped() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return _items.GetEnumerator()
-        End Function
 
         ' Reference equality, so `col <> Nothing` compiles as with AutoCAD's DisposableWrapper.
         Public Shared Operator =(a As Point3dCollection, b As Point3dCollection) As Boolean
