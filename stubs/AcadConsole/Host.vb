@@ -51,7 +51,6 @@ Partial Public Class Host
                 For Each c In m.GetCustomAttributes(Of CommandMethodAttribute)()
                     Commands(c.GlobalName) = m
                     If Not String.IsNullOrEmpty(c.GroupName) Then
-                        Commands.TryAdd(c.GroupName, m)
                         Commands(c.GroupName & "." & c.GlobalName) = m
                     End If
                 Next

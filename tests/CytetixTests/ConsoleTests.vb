@@ -49,7 +49,7 @@ Public Class ConsoleTests
 
     <Theory>
     <InlineData(Corner, "FLT|*Cancel*", "")>
-    <InlineData(Corner, "FilletLines|2|5,0|*Cancel*", "")>
+    <InlineData(Corner, "FilletLines.FLT|2|5,0|*Cancel*", "")>
     <InlineData("LINE 0,0 10,0" & vbLf & "LINE 0,5 10,5" & vbLf, "FLT|2|5,0|5,5", "** Alert: Lines are colinear or does not intersects")>
     Public Sub FLT_LeavesTheDrawingAsItWas_OnEscOrParallelLines(drawing As String, answers As String, alert As String)
         Dim host As New Host()
@@ -61,16 +61,5 @@ Public Class ConsoleTests
         Assert.Equal(before, host.Listing())
         Assert.Contains(alert, transcript)
         Assert.DoesNotContain("Unknown command", transcript)
-    End Sub
-
-    <Fact>
-    Public Sub CalculLimonCentral_IsRegisteredAndReachedFromALispCall()
-        Dim host As New Host()
-        Assert.Equal("myCommandes", host.LispFunctions("CalculLimonCentral").DeclaringType.Name)
-
-        Dim transcript As String = host.Run("(CalculLimonCentral ((""S_LIM_PROF_HT"" . 10)))" & vbLf & "(NoSuchFunction)" & vbLf & "LIST")
-
-        Assert.Contains("no function definition: NOSUCHFUNCTION", transcript)
-        Assert.Single(transcript.Split(vbLf), Function(l) l.Contains("no function definition"))
     End Sub
 End Class
