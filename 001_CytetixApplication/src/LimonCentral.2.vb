@@ -169,6 +169,11 @@ Partial Public Class LimonCentral
 
             Platine_Basse_EL = Pl_EL
 
+        Else
+            'Sans platine : points standard, au milieu du bas du limon et sous la vue de dessus
+            Dim Elt_Limon As LgFl = ColElLFfoul.Item(0)
+            Std_Pt_BasMil_El = Elt_Limon.Pt_HG + (Elt_Limon.Pt_BG - Elt_Limon.Pt_HG) / 2
+            Std_Pt_Bas_VD = Std_Pt_BasMil_El - New Vector3d(0, 300 + Prof_Ht, 0)
         End If
 
     End Sub

@@ -338,12 +338,12 @@ Partial Public Class LimonCentral
                 ' offset line is made.
                 If i = ColElLFfoul.Count - 1 Then
                     Dim S_LIM_GARD_HTE As Double = ColParams.Item("S_LIM_GARD_HTE")
-                    Dim S_FIX_PLT_HT_FLG As Boolean = ColParams.Item("S_FIX_PLT_HT_FLG")
-                    If S_FIX_PLT_HT_FLG = True Then
+                    Dim S_FIX_PLT_HT_FLG_2 As Boolean = ColParams.Item("S_FIX_PLT_HT_FLG-2")
+                    If S_FIX_PLT_HT_FLG_2 = True Then
                         Dim S_FIX_PLT_EP As Double = ColParams.Item("S_FIX_PLT_EP-2")
                         ' The offset is the height minus the plate thickness, e.g. 1000 and 40
-                        ' give -960. The thickness key depends on S_FIX_PLT_HT_FLG, and a missing
-                        ' key throws.
+                        ' give -960. The thickness key depends on the top plate's flag
+                        ' S_FIX_PLT_HT_FLG-2, and a missing key throws.
                         Dim ColSecCar1 As DBObjectCollection = CType(MyLine, Curve).GetOffsetCurves(-(S_LIM_GARD_HTE - S_FIX_PLT_EP))
                         MyLg.OffSet_Der_Lg_Jeu_Haut = ColSecCar1.Item(0)
                     Else

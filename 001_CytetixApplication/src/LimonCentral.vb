@@ -147,7 +147,13 @@ Partial Public Class LimonCentral
             DessinLgChangeDirection()
             CalculToles()
             Dessine_Platine_Basse()
-            If ColParams("S_FIX_PLT_HT_FLG-2") = 1 Then Dessine_Platine_Haute()
+            If ColParams("S_FIX_PLT_HT_FLG-2") = 1 Then
+                Dessine_Platine_Haute()
+            Else
+                'Sans platine haute : points standard, au milieu du haut du limon et à droite de la vue de dessus
+                Std_Pt_HautMil_El = New Point3d(Pt_Fin_Lim_Plt_Ht.X, (Pt_Fin_Lim_Plt_Ht.Y + Pt_Fin_Lim_Plt_Bs.Y) / 2, Pt_Fin_Lim_Plt_Ht.Z)
+                Std_Pt_Haut_VD = Std_Pt_HautMil_El + New Vector3d(Prof_Lg + 300, 0, 0)
+            End If
             Dessine_Raidisseur()
             Dessine_Gabarit_Roulage()
             Dim ExtMaxLimExt, ExtMaxJoueSup, ExtMaxLimInt, ExtMaxJoueInf, ExtMaxRaid, ExtMaxGabExt, ExtMaxGabInt As Double

@@ -35,6 +35,11 @@ Public Class LimonCentralTests
         Return stack.Pop().Cast(Of List(Of Object)).Select(Function(g) New KeyValuePair(Of String, List(Of Object))(g(0)(0), g)).ToList()
     End Function
 
+    ' A returned point, to 0.001.
+    Private Shared Sub Near(x As Double, y As Double, actual As Point3d)
+        Assert.True(New Point3d(x, y, 0).DistanceTo(actual) < 0.001, $"expected ({x}, {y}), got {actual}")
+    End Sub
+
     <Fact>
     Public Sub StraightFlight_OneStraightPiece_PlatesAndOneSupportATread()
         Dim host As New Host()
@@ -71,7 +76,12 @@ Public Class LimonCentralTests
         Dim g = Groups(host)
 
         Assert.Equal({"LINE", "ARC", "LINE", "VD", "PLT", "TXT", "SUP"}, g.Select(Function(x) x.Key))
-        Assert.Equal({"STD1", "STD2"}, CType(g(4).Value(1), List(Of Object)).Select(Function(p) CStr(p(0))))
+        Dim std As List(Of Object) = g(4).Value(1)
+        Assert.Equal({"STD1", "STD2"}, std.Select(Function(p) CStr(p(0))))
+        ' No plates: the points they would be centred on, at the middle of each end of the stringer
+        ' and of its top view.
+        Near(5283.374, -50, std(0)(1)) : Near(5283.374, -600, std(0)(2))
+        Near(7790, 1754.771, std(1)(1)) : Near(8290, 1754.771, std(1)(2))
         Assert.Equal(10, g(6).Value.Count - 1)
         ' The end lines, developed along the walking line: 700, then the quarter arc of radius 600,
         ' then the 10th going of 250.
@@ -86,6 +96,20 @@ Public Class LimonCentralTests
         Dim ids As IEnumerable(Of ObjectId) = g(1).Value.Skip(1).SelectMany(Function(l) CType(l, List(Of Object)).OfType(Of ObjectId))
         Assert.Equal(11, ids.Count())
         Assert.All(ids, Sub(id) Assert.Contains(host.Database.ModelSpaceEntities, Function(e) e.ObjectId = id))
+    End Sub
+
+    <Fact>
+    Public Sub BottomPlateOnly_TopEndTakesTheStandardThickness()
+        Dim host As New Host()
+        host.Run(Example("limon-quart.scr").Replace("(""S_FIX_PLT_HT_FLG"" 0)", "(""S_FIX_PLT_HT_FLG"" 1)"))
+        Dim g = Groups(host)
+
+        ' The last piece ends S_LIM_GARD_HTE 300 less S_STD_EP 10 past its end line at 2500.
+        Dim corners As List(Of Object) = g(2).Value(1) ' HG BG HD BD
+        Assert.Equal(7790, CType(corners(2), Point3d).X, 6)
+        Dim plates As List(Of Object) = g(4).Value(1)
+        Assert.Equal({"PLT1", "STD2"}, plates.Select(Function(p) CStr(p(0))))
+        Near(7790, 1754.771, plates(1)(1)) : Near(8290, 1754.771, plates(1)(2))
     End Sub
 
     <Fact>
