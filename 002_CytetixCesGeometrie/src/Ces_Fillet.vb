@@ -57,7 +57,10 @@ Public Class Ces_Fillet
                 Dim L2 As Line
                 L1 = TryCast(e1, Line)
                 L2 = TryCast(e2, Line)
-
+                If L1 Is Nothing Or L2 Is Nothing Then
+                    Autodesk.AutoCAD.ApplicationServices.Application.ShowAlertDialog("Selected objects are not lines")
+                    Exit Sub
+                End If
 
                 Dim pc As New Point3dCollection()
                 Dim ptrZero As System.IntPtr
@@ -90,10 +93,6 @@ Public Class Ces_Fillet
                 Dim T2pt As Point3d = L2.GetPointAtDist(valeurRayon)
 
                 Dim btr As BlockTableRecord = CType(acTrans.GetObject(db.CurrentSpaceId, OpenMode.ForWrite), BlockTableRecord)
-
-                Dim LgTrav As New Line(New Point3d(10000, 10000, 0), T2pt)
-                btr.AppendEntity(LgTrav)
-                acTrans.AddNewlyCreatedDBObject(LgTrav, True)
 
 
                 Dim CenterPt As New Point3d((T1pt.X + T2pt.X) / 2, (T1pt.Y + T2pt.Y) / 2, (T1pt.Z + T2pt.Z) / 2)

@@ -33,7 +33,8 @@ Public Class ConsoleTests
         Assert.Contains("Enter the fillet radius: 0" & vbLf & "Value must be nonzero.", transcript.Replace(vbCr, ""))
         Assert.Contains("Value must be positive.", transcript)
         Dim fillet As Arc = host.Database.ModelSpaceEntities.OfType(Of Arc)().Single()
-        Dim lines As List(Of Line) = host.Database.ModelSpaceEntities.OfType(Of Line)().Take(2).ToList()
+        Dim lines As List(Of Line) = host.Database.ModelSpaceEntities.OfType(Of Line)().ToList()
+        Assert.Equal(2, lines.Count)
         Assert.Equal(2, fillet.Radius, 6)
         Assert.Equal(Math.PI / 2, fillet.TotalAngle, 6)
         For Each l In lines
@@ -44,14 +45,15 @@ Public Class ConsoleTests
         Next
         Assert.Equal(8, lines(0).Length, 6)
         Assert.Equal(6, lines(1).Length, 6)
-        Assert.Contains("Arc <Entity 8> ByLayer centre (8 2 0) radius 2 angles 270 to 0", transcript)
+        Assert.Contains("Arc <Entity 7> ByLayer centre (8 2 0) radius 2 angles 270 to 0", transcript)
     End Sub
 
     <Theory>
     <InlineData(Corner, "FLT|*Cancel*", "")>
     <InlineData(Corner, "FilletLines.FLT|2|5,0|*Cancel*", "")>
     <InlineData("LINE 0,0 10,0" & vbLf & "LINE 0,5 10,5" & vbLf, "FLT|2|5,0|5,5", "** Alert: Lines are colinear or does not intersects")>
-    Public Sub FLT_LeavesTheDrawingAsItWas_OnEscOrParallelLines(drawing As String, answers As String, alert As String)
+    <InlineData("PLINE 0,0 10,0 10,8" & vbLf & "LINE 0,5 10,5" & vbLf, "FLT|2|5,0|5,5", "** Alert: Selected objects are not lines")>
+    Public Sub FLT_LeavesTheDrawingAsItWas_OnEscParallelLinesOrNotLines(drawing As String, answers As String, alert As String)
         Dim host As New Host()
         host.Run(drawing & "LIST")
         Dim before As String = host.Listing()
