@@ -31,7 +31,7 @@ Public Class Ces_DrawJig_Insertion
         ' Perform our jig
         MyPr = ed.Drag(Me)
 
-        ' Exit gracefully if OK or cancelled
+        ' Exit gracefully if OK or cancelled, else drag again
         Do
             Select Case MyPr.Status
                 Case PromptStatus.OK
@@ -40,6 +40,8 @@ Public Class Ces_DrawJig_Insertion
                 Case PromptStatus.Cancel
                     Return MyPr
 
+                Case Else
+                    MyPr = ed.Drag(Me)
             End Select
         Loop While MyPr.Status <> PromptStatus.Cancel
 

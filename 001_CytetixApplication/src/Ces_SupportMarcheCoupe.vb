@@ -134,11 +134,13 @@ Public Class Ces_SupportMarcheCoupe
                 Me._ArcSmp1_Fi = Calcul_Smp_Pl(Me._ArcSmp1, Dif_DFI)
                 Me._ArcSmp2_Fi = Calcul_Smp_Pl(Me._ArcSmp2, Dif_DFI)
             ElseIf Me._March_VCoupe._Monter = Ces_MarcheVueCoupe.Monter.Montée_Gauche Then
-                Me._LgFiSmp3Smp1 = Calcul_Smp_Pl(Me._lg_Smp3_Smp1, Dif_DFI)
-                Me._LgFiSmp1Smp2 = Calcul_Smp_Pl(Me._lg_Smp1_Smp2, Me._D_Fi)
-                Me._LgFiSmp2Smp4 = Calcul_Smp_Pl(Me._lg_Smp2_Smp4, Me._D_Fi)
-                Me._ArcSmp1_Fi = Calcul_Smp_Pl(Me._ArcSmp1, Me._D_Fi)
-                Me._ArcSmp2_Fi = Calcul_Smp_Pl(Me._ArcSmp2, Me._D_Fi)
+                ' Same sides as a right climb: the lines keep their direction and the bends their
+                ' centres, so the fibre stays inside the sheet.
+                Me._LgFiSmp3Smp1 = Calcul_Smp_Pl(Me._lg_Smp3_Smp1, Me._D_Fi)
+                Me._LgFiSmp1Smp2 = Calcul_Smp_Pl(Me._lg_Smp1_Smp2, Dif_DFI)
+                Me._LgFiSmp2Smp4 = Calcul_Smp_Pl(Me._lg_Smp2_Smp4, Dif_DFI)
+                Me._ArcSmp1_Fi = Calcul_Smp_Pl(Me._ArcSmp1, Dif_DFI)
+                Me._ArcSmp2_Fi = Calcul_Smp_Pl(Me._ArcSmp2, Dif_DFI)
             End If
             ' The whole outline is offset with one sign, whatever the climb direction.
             Me._SMP_Fi = Calcul_Smp_Pl(Me._SMP_Ext, Dif_DFI)
@@ -532,12 +534,12 @@ Public Class Ces_SupportMarcheCoupe
     Private Function Calcul_X3(ByVal Smp_Fi As Polyline, ByVal MarchCp As Polyline, ByVal Sens As Ces_MarcheVueCoupe.Monter)
         Dim ExtsFi As Extents3d = Smp_Fi.GeometricExtents
         Dim ExtsMch As Extents3d = MarchCp.GeometricExtents
-        Sens = Ces_MarcheVueCoupe.Monter.Montée_Droit
         Dim X3_Signe, P_fi, P_mc As Double
         If Sens = Ces_MarcheVueCoupe.Monter.Montée_Gauche Then
-            Dim Fi_Pt_Ctry As Point3d = Me._ArcSmp1_Fi.GetPointAtDist(Me._ArcSmp1_Fi.Length / 2)
+            ' Mirror of the right climb: from the second fibre bend to the right edge.
+            Dim Fi_Pt_Ctry As Point3d = Me._ArcSmp2_Fi.GetPointAtDist(Me._ArcSmp2_Fi.Length / 2)
             P_mc = ExtsMch.MaxPoint.X
-            X3_Signe = Abs(Fi_Pt_Ctry.X - P_fi)
+            X3_Signe = Abs(P_mc - Fi_Pt_Ctry.X)
 
         ElseIf Sens = Ces_MarcheVueCoupe.Monter.Montée_Droit Then
             ' Horizontal distance from the midpoint of the first fibre bend to the left edge of
@@ -556,7 +558,6 @@ Public Class Ces_SupportMarcheCoupe
                                ByVal Lg_Smp2_Smp4 As Line, ByVal Sens As Ces_MarcheVueCoupe.Monter,
                                Lg_Lim_Decal As Line)
         Dim ExtsMch As Extents3d = MarchCp.GeometricExtents
-        Sens = Ces_MarcheVueCoupe.Monter.Montée_Droit
         Dim X4_Signe, P_mc As Double
         If Sens = Ces_MarcheVueCoupe.Monter.Montée_Gauche Then
             Dim rgPt As New Point3dCollection
@@ -566,6 +567,7 @@ Public Class Ces_SupportMarcheCoupe
                 Dim X As Double = SMP2fi.X
                 P_mc = ExtsMch.MaxPoint.X
                 X4_Signe = Abs(P_mc - X)
+                X4_Signe = Abs(X4_Signe - Me._X3)
             Else
                 X4_Signe = 0
             End If
@@ -595,7 +597,6 @@ Public Class Ces_SupportMarcheCoupe
                                ByVal Lg_Smp2_Smp4 As Line, ByVal Sens As Ces_MarcheVueCoupe.Monter,
                                ByVal Lg_Lim_Decal As Line)
         Dim ExtsMch As Extents3d = MarchCp.GeometricExtents
-        Sens = Ces_MarcheVueCoupe.Monter.Montée_Droit
         Dim X5_Signe, P_mc As Double
         If Sens = Ces_MarcheVueCoupe.Monter.Montée_Gauche Then
             Dim rgPt As New Point3dCollection

@@ -469,7 +469,7 @@ Public Class Ces_SupportMarcheDépliée
             Me._Dst_1_Ar = Me._Pt_X4_Ar.DistanceTo(Me._Pt_RayPer2_Ar)
             Me._C2_Ar = New Circle(Me._Pt_RayPer1_Ar, Me._Lg_Foul.Normal, Me._Dst_1_Ar)
 
-            Me._Pt_Dst1_Ar = Me.Fct_7_PtDst1(Me._C1_Ar, Me._C2_Ar, Me._Pt_RayPer1_Ar, Me._Pt_X4)
+            Me._Pt_Dst1_Ar = Me.Fct_7_PtDst1(Me._C1_Ar, Me._C2_Ar, Me._Pt_RayPer1_Ar, Me._Pt_X4_Ar)
 
             Me._LgSupMarVdDst_Ar = CloneDécal(Me._LgSupMarVdNm_X3_Ar, Me._Pt_X3_Ar, Me._Pt_Dst1_Ar)
 

@@ -127,8 +127,8 @@ Partial Public Class LimonCentral
             'Centre du Rectangle
             Dim New_Ext3d As Extents3d = Pl_VD.GeometricExtents
 
-            Dim Pt_Centre_base As New Point3d((New_Ext3d.MaxPoint.X - New_Ext3d.MinPoint.X) / 2,
-                                               (New_Ext3d.MaxPoint.Y - New_Ext3d.MinPoint.Y) / 2, 0.0)
+            Dim Pt_Centre_base As New Point3d(New_Ext3d.MinPoint.X + (New_Ext3d.MaxPoint.X - New_Ext3d.MinPoint.X) / 2,
+                                               New_Ext3d.MinPoint.Y + (New_Ext3d.MaxPoint.Y - New_Ext3d.MinPoint.Y) / 2, 0.0)
             'VECTEUR HAUTEUR
             Dim V_Ht As New Vector3d(0, 300 + Prof_Ht, 0)
 

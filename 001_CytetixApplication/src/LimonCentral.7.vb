@@ -26,10 +26,9 @@ Partial Public Class LimonCentral
         If ColPointInter.Count = 1 Then
             Ptint_HG = ColPointInter(0) : StrSegCourbe.Pt_HG = ColPointInter(0)
             ColPointInter = New Point3dCollection
-            ' This call uses OnBothOperands, unlike the others. Pt_HD is set only where the
-            ' under-steps line actually reaches the end line; otherwise only Pt_HG is filled and
-            ' the lower corners are skipped.
-            Lg_SousMarches1.IntersectWith(Lg_OffSet_Der_Lg_Jeu_Haut, Intersect.OnBothOperands, ColPointInter, Ptinter, Macroptr)
+            ' Extended both ways like the others, so Pt_HD is found even where the under-steps
+            ' line stops short of the end line.
+            Lg_SousMarches1.IntersectWith(Lg_OffSet_Der_Lg_Jeu_Haut, Intersect.ExtendBoth, ColPointInter, Ptinter, Macroptr)
             If ColPointInter.Count = 1 Then
                 Ptint_HD = ColPointInter(0) : StrSegCourbe.Pt_HD = ColPointInter(0)
                 Dim Lg_Decal_Lg_Haut As New Line(Ptint_HG, Ptint_HD)
@@ -398,8 +397,9 @@ Partial Public Class LimonCentral
         LfMarche = Objet2
         LgFl.IntersectWith(LfMarche, Intersect.OnBothOperands, PointInterSection, Ptinter, Macroptr)
         LfMarche.ColorIndex = 6
-        ' With two crossings, keep the one nearer the start and return the length left to the end.
-        ' Example: length 1000 with crossings at 400 and 420 gives X=600.
+        ' With two crossings, keep the one nearer the connecting end and return the length left to
+        ' the other end. Example: length 1000 with crossings at 400 and 420 gives X=600 when
+        ' connected at the start, and X=420 when connected at the end.
         If PointInterSection.Count = 2 Then
             Dim DistPtgchDeb, DistPtgchFin As Double
             DistPtgchDeb = LgFl.GetDistAtPoint(PointInterSection(0))
@@ -419,7 +419,7 @@ Partial Public Class LimonCentral
                 X = Abs(LId - DistPtgchDeb)
             Else
                 'Connexion à droite.
-                X = Abs(LgFl.GetDistAtPoint(DistPoint))
+                X = Abs(Max(DistPtgchDeb, DistPtgchFin))
             End If
         ElseIf PointInterSection.Count = 1 Then
             If bConnectGauchTemp = True Then

@@ -347,8 +347,8 @@ Partial Public Class LimonCentral
                 For Each Gir In Giron1
                     'On renvoi dans cette boucle l'intersection entre la marche et la ligne de foulée lonque sa distance au départ de la courbe sera minimale.
                     Dim Pt_D As Double
-                    LgFl.GetClosestPointTo(Gir, False)
-                    Pt_D = LgFl.GetDistAtPoint(Gir)
+                    Dim Pt_Proj As Point3d = LgFl.GetClosestPointTo(Gir, False)
+                    Pt_D = LgFl.GetDistAtPoint(Pt_Proj)
                     If Pt_D < dstCurv Then dstCurv = Pt_D
                 Next
                 Me.Giron = dstCurv
@@ -432,7 +432,7 @@ Partial Public Class LimonCentral
         Dim Paux As Point3d = BBox.MaxPoint
         Dim Lg As Double = Paux.X - BBox.MinPoint.X
         Dim Ht As Double = BBox.MaxPoint.Y - BBox.MinPoint.Y
-        Dim Pt As Point3d = New Point3d(Lg / 2, Ht / 2, 0)
+        Dim Pt As Point3d = New Point3d(BBox.MinPoint.X + Lg / 2, BBox.MinPoint.Y + Ht / 2, 0)
 
         'Détermination du Vector de déplacement de la polyline pour alignement 
         Depl = New Vector3d(Prof_Lg + 300, 0, 0)

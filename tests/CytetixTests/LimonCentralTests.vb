@@ -35,6 +35,13 @@ Public Class LimonCentralTests
         Return stack.Pop().Cast(Of List(Of Object)).Select(Function(g) New KeyValuePair(Of String, List(Of Object))(g(0)(0), g)).ToList()
     End Function
 
+    ' Where the section's end lines stand (one for each walking-line element), from the insertion point at 5000.
+    Private Shared Function EndLines(host As Host) As List(Of Double)
+        Return host.Database.ModelSpaceEntities.OfType(Of Line)() _
+            .Where(Function(l) l.StartPoint.Y = 0 AndAlso l.EndPoint.Y = 1800 AndAlso l.StartPoint.X = l.EndPoint.X) _
+            .Select(Function(l) l.StartPoint.X - 5000).ToList()
+    End Function
+
     ' A returned point, to 0.001.
     Private Shared Sub Near(x As Double, y As Double, actual As Point3d)
         Assert.True(New Point3d(x, y, 0).DistanceTo(actual) < 0.001, $"expected ({x}, {y}), got {actual}")
@@ -85,9 +92,7 @@ Public Class LimonCentralTests
         Assert.Equal(10, g(6).Value.Count - 1)
         ' The end lines, developed along the walking line: 700, then the quarter arc of radius 600,
         ' then the 10th going of 250.
-        Dim ends As List(Of Double) = host.Database.ModelSpaceEntities.OfType(Of Line)() _
-            .Where(Function(l) l.StartPoint.Y = 0 AndAlso l.EndPoint.Y = 1800 AndAlso l.StartPoint.X = l.EndPoint.X) _
-            .Select(Function(l) l.StartPoint.X - 5000).ToList()
+        Dim ends As List(Of Double) = EndLines(host)
         Assert.Equal(3, ends.Count)
         Assert.Equal(700, ends(0), 4)
         Assert.Equal(700 + 300 * Math.PI, ends(1), 2)
@@ -96,6 +101,21 @@ Public Class LimonCentralTests
         Dim ids As IEnumerable(Of ObjectId) = g(1).Value.Skip(1).SelectMany(Function(l) CType(l, List(Of Object)).OfType(Of ObjectId))
         Assert.Equal(11, ids.Count())
         Assert.All(ids, Sub(id) Assert.Contains(host.Database.ModelSpaceEntities, Function(e) e.ObjectId = id))
+    End Sub
+
+    <Fact>
+    Public Sub QuarterTurnToTheRight_ArcEndingBetweenTwoTreads()
+        Dim host As New Host()
+        host.Run(Example("limon-quart-droite.scr"))
+
+        ' The arc runs backwards along the walking line and its last tread crosses it twice; its end
+        ' line stands where the arc ends, 800 + 300π along the walking line.
+        Assert.Equal({"LINE", "ARC", "LINE", "VD", "PLT", "TXT", "SUP"}, Groups(host).Select(Function(x) x.Key))
+        Dim ends As List(Of Double) = EndLines(host)
+        Assert.Equal(3, ends.Count)
+        Assert.Equal(800, ends(0), 4)
+        Assert.Equal(800 + 300 * Math.PI, ends(1), 2)
+        Assert.Equal(2500, ends(2), 4)
     End Sub
 
     <Fact>
@@ -172,6 +192,12 @@ Public Class LimonCentralTests
         Assert.Equal(4, Enumerable.Range(0, 12).Count(Function(i) sheet.GetBulgeAt(i) <> 0))
         ' The back of the middle flange is what is left of the tread past X5.
         Assert.Equal(250 + 30 - bent.X5, bent.X7, 6)
+        ' Climbing left, the mirror image: the same positions, measured from the right edge.
+        Dim leftward As New Ces_SupportMarcheCoupe(Tread(2, 280, New Line(New Point3d(0, 0, 0), New Point3d(-2000, 1440, 0))), 30, 30, 0.4, 4, 6,
+                                                   New Line(New Point3d(0, -100, 0), New Point3d(-2000, 1340, 0)))
+        For Each x In {(bent.X3, leftward.X3), (bent.X4, leftward.X4), (bent.X5, leftward.X5), (bent.X7, leftward.X7)}
+            Assert.Equal(x.Item1, x.Item2, 6)
+        Next
 
         ' Unfolded: the nose and back fold lines span both support widths, F2 apart.
         Dim unfolded As New Ces_SupportMarcheDépliée(bent, 190, 300, 300, 20)
