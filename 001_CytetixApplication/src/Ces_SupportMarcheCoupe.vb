@@ -534,7 +534,7 @@ Public Class Ces_SupportMarcheCoupe
     Private Function Calcul_X3(ByVal Smp_Fi As Polyline, ByVal MarchCp As Polyline, ByVal Sens As Ces_MarcheVueCoupe.Monter)
         Dim ExtsFi As Extents3d = Smp_Fi.GeometricExtents
         Dim ExtsMch As Extents3d = MarchCp.GeometricExtents
-        Dim X3_Signe, P_fi, P_mc As Double
+        Dim X3_Signe, P_mc As Double
         If Sens = Ces_MarcheVueCoupe.Monter.Montée_Gauche Then
             ' Mirror of the right climb: from the second fibre bend to the right edge.
             Dim Fi_Pt_Ctry As Point3d = Me._ArcSmp2_Fi.GetPointAtDist(Me._ArcSmp2_Fi.Length / 2)
