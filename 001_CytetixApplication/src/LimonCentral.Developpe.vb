@@ -3,7 +3,7 @@ Imports Autodesk.AutoCAD.DatabaseServices
 Imports Autodesk.AutoCAD.EditorInput
 Imports Autodesk.AutoCAD.Geometry
 Imports System.Math
-Imports Cytetix.Geometrie
+Imports Cytetix.Ces_Geometrie
 Partial Public Class LimonCentral
 
 #Region "Recherche des limites droitte de la courbe"
