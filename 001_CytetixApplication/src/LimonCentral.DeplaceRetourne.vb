@@ -37,7 +37,7 @@ Partial Public Class LimonCentral
         Dim ptmin2d As Point2d
         Dim TbDonnee As ResultBuffer = New ResultBuffer()
         Dim hauteurtexttitre, couleurtexte, hauteuredev As Double
-        Dim couleurtitre, couleurcourbure, couleuredev, texteeclate, textevuedessus, textedevlimon As String
+        Dim textedroit, textecourbe, textedevsupports, texteeclate, textevuedessus, textedevlimon As String
         Dim TxtDev, TxtDevLimon, TxtVue, Titre As DBText
         Dim textstylestandard As TextStyleTableRecord
         Dim textstylefound As TextStyleTableRecord
@@ -288,11 +288,11 @@ Partial Public Class LimonCentral
                 p.AddVertexAt(p.NumberOfVertices, New Point2d(arcextfoul.StartPoint.X, arcextfoul.StartPoint.Y), 0, 0, 0)
                 Dim lginterm As Line = New Line(arcextfoul.EndPoint, arcintfoul.EndPoint)
 
-                Dim services(2) As Curve
-                services(0) = arcextfoul
-                services(1) = arcintfoul
-                services(2) = lginterm
-                p.JoinEntities(services)
+                Dim Bouts(2) As Curve
+                Bouts(0) = arcextfoul
+                Bouts(1) = arcintfoul
+                Bouts(2) = lginterm
+                p.JoinEntities(Bouts)
                 ' The outline was built from unmoved Foul pieces, so it is moved only after
                 ' joining.
                 p.TransformBy(MatDeplacement)
@@ -507,11 +507,11 @@ Partial Public Class LimonCentral
 
 
         texteeclate = "Eclaté des parties courbes du limon"
-        couleurtitre = "Droit"
-        couleurcourbure = "Courbe"
+        textedroit = "Droit"
+        textecourbe = "Courbe"
         textevuedessus = "Vue de dessus"
         textedevlimon = "Développé du limon à la ligne de foulée"
-        couleuredev = "Développés des supports de marche"
+        textedevsupports = "Développés des supports de marche"
         Titre = New DBText
         TxtVue = New DBText
         TxtDevLimon = New DBText
@@ -558,7 +558,7 @@ Partial Public Class LimonCentral
         ' sits 10 inside that corner. The title uses the main frame's top-left the same way.
         TxtDev.AlignmentPoint = New Point3d(Ptendroitpolyligne.X + 10, Ptendroitpolyligne.Y - 10, Ptendroitpolyligne.Z)
 
-        TxtDev.TextString = couleuredev
+        TxtDev.TextString = textedevsupports
 
 
         Titre.AlignmentPoint = New Point3d(Ptendroitsystem.X + 10, Ptendroitsystem.Y - 10, Ptendroitsystem.Z)
@@ -591,7 +591,7 @@ Partial Public Class LimonCentral
                 End If
 
 
-                TxtCourbe.TextString = couleurcourbure
+                TxtCourbe.TextString = textecourbe
 
                 TxtCourbe.ColorIndex = 6
                 TxtCourbe.Height = hauteuredev
@@ -617,7 +617,7 @@ Partial Public Class LimonCentral
                 End If
 
 
-                TxtDroit.TextString = couleurtitre
+                TxtDroit.TextString = textedroit
 
                 TxtDroit.ColorIndex = 3
                 TxtDroit.Height = hauteuredev

@@ -40,7 +40,7 @@ Partial Public Class LimonCentral
     Dim LinkFirstLast As Curve
 
     Dim coll As DBObjectCollection
-    Dim collideS As ObjectIdCollection
+    Dim collIds As ObjectIdCollection
 
     Dim d As Double
     Dim BoutUn, BoutDeux As Arc
@@ -55,8 +55,8 @@ Partial Public Class LimonCentral
     Dim Pt_AttStart, Pt_AttEnd As Point3d 'on a nos deux attracteurs
     'Les vecteurs que je vais utiliser
     Dim VectHG_HD, VectBD_BG, VectHD_HG As Vector3d, VectBG_BD As Vector3d, VectTole As Vector3d
-    Dim aASs As Arc
-    Dim Lg_AAu As LgFl
+    Dim Arc_RayonVD As Arc
+    Dim LgDroit As LgFl
 
     ' Keys are read from 0 to Count - 1 in ascending order, so they must be contiguous from 0.
     ' Each segment looks up its predecessor at NumOrdre - 1, which this order has already
@@ -147,7 +147,7 @@ Partial Public Class LimonCentral
 
         'Construction de l'arc de base
         'qui servira à la construction de l'arc de rayon DV
-        aASs = New Arc(Pt_AttStart, LFF.Rayon_VD, LFF.Offset01.StartAngle, LFF.Offset01.EndAngle)
+        Arc_RayonVD = New Arc(Pt_AttStart, LFF.Rayon_VD, LFF.Offset01.StartAngle, LFF.Offset01.EndAngle)
 
         '=========================================================
         'Calcul relatif à la construction de la vue de face
@@ -158,20 +158,20 @@ Partial Public Class LimonCentral
 
         'Nous avons donc la distance entre les deux points de notre arc
         'on déduit le second point de notre arc : Pt_AttEnd
-        Pt_AttEnd = aASs.GetPointAtDist(d)
+        Pt_AttEnd = Arc_RayonVD.GetPointAtDist(d)
 
         'Construction des âmes
 
-        aASs = Ces_Arc.MakeArc(Pt_AttStart, aASs.StartPoint, Pt_AttEnd, LFF.Rayon_VD)
+        Arc_RayonVD = Ces_Arc.MakeArc(Pt_AttStart, Arc_RayonVD.StartPoint, Pt_AttEnd, LFF.Rayon_VD)
 
         coll = New DBObjectCollection()
         ' Offsets of ±(Prof_Lg / 2 - Ep_Tole) give two plate faces Prof_Lg - 2 × Ep_Tole apart.
         ' Prof_Lg 100 and Ep_Tole 5 give ±45, so the faces are 90 apart. Reading coll(0) needs
         ' the offset to return at least one curve.
-        coll = aASs.GetOffsetCurves((Prof_Lg / 2) - Ep_Tole)
+        coll = Arc_RayonVD.GetOffsetCurves((Prof_Lg / 2) - Ep_Tole)
         BoutUn = coll(0)
         coll = New DBObjectCollection()
-        coll = aASs.GetOffsetCurves(-((Prof_Lg / 2) - Ep_Tole))
+        coll = Arc_RayonVD.GetOffsetCurves(-((Prof_Lg / 2) - Ep_Tole))
         BoutDeux = coll(0)
 
         'Construction de la cellule de l'arc de rayon VD
@@ -238,7 +238,7 @@ Partial Public Class LimonCentral
         Calcul_Rayon_ToleVD(LFF)
         'Construction de l'arc de base
         'qui servira à la construction de l'arc de rayon DV
-        aASs = New Arc(Pt_AttStart, LFF.Rayon_VD, LFF.OffSet11.StartAngle, LFF.OffSet11.EndAngle)
+        Arc_RayonVD = New Arc(Pt_AttStart, LFF.Rayon_VD, LFF.OffSet11.StartAngle, LFF.OffSet11.EndAngle)
         '=========================================================
         'Calcul relatif à la construction de la vue de face
         '--------------------------------------------------
@@ -248,19 +248,19 @@ Partial Public Class LimonCentral
 
         'Nous avons donc la distance entre les deux points de notre arc
         'on déduit le second point de notre arc : Pt_AttEnd
-        Pt_AttEnd = aASs.GetPointAtDist(d)
+        Pt_AttEnd = Arc_RayonVD.GetPointAtDist(d)
         ' The lower plate arc keeps the centre Pt_AttStart, the radius and the distance d of the
         ' upper one. Only the angles come from OffSet11.
-        aASs = Ces_Arc.MakeArc(Pt_AttStart, aASs.StartPoint, Pt_AttEnd, LFF.Rayon_VD)
+        Arc_RayonVD = Ces_Arc.MakeArc(Pt_AttStart, Arc_RayonVD.StartPoint, Pt_AttEnd, LFF.Rayon_VD)
 
 
         '==============================================
         'Construction des âmes
         coll = New DBObjectCollection()
-        coll = aASs.GetOffsetCurves((Prof_Lg / 2) - Ep_Tole)
+        coll = Arc_RayonVD.GetOffsetCurves((Prof_Lg / 2) - Ep_Tole)
         BoutUn = coll(0)
         coll = New DBObjectCollection()
-        coll = aASs.GetOffsetCurves(-((Prof_Lg / 2) - Ep_Tole))
+        coll = Arc_RayonVD.GetOffsetCurves(-((Prof_Lg / 2) - Ep_Tole))
         BoutDeux = coll(0)
 
         'Construction de la cellule de l'arc de rayon VD
@@ -293,8 +293,8 @@ Partial Public Class LimonCentral
 
         BlcTabRec.AppendEntity(Contour_Hatch)
         Trans.AddNewlyCreatedDBObject(Contour_Hatch, True)
-        collideS = New ObjectIdCollection
-        collideS.Add(Contour_Hatch.ObjectId)
+        collIds = New ObjectIdCollection
+        collIds.Add(Contour_Hatch.ObjectId)
         'définition du hatch
         '=================================================================================================================
         HatchFF = New Hatch()
@@ -314,7 +314,7 @@ Partial Public Class LimonCentral
         'pour l'associativité, on doit spécifier quelques options de bords
         'on ajoute un coutour à notre hatch
 
-        HatchFF.AppendLoop(HatchLoopTypes.Default, collideS)
+        HatchFF.AppendLoop(HatchLoopTypes.Default, collIds)
         'on  matérialise les modifications de motif ou de contour et on voit le
         'rendu du hatch 
         HatchFF.EvaluateHatch(True)
@@ -336,43 +336,43 @@ Partial Public Class LimonCentral
         BlcTabRec.AppendEntity(Pl_Cr00)
         Trans.AddNewlyCreatedDBObject(Pl_Cr00, True)
       ElseIf TypeOf ColElLFfoul.Item(i) Is LgFl Then
-        Lg_AAu = ColElLFfoul.Item(i)
+        LgDroit = ColElLFfoul.Item(i)
 
         ' The first straight segment is placed from the floor line Lg_Sol_JEU_ID rather than
         ' from a predecessor. When NbTotSeg is 1, this branch handles the only segment, so
         ' Ordre.Dernier is never used.
-        If Lg_AAu.NumOrdre = 0 Then
+        If LgDroit.NumOrdre = 0 Then
 
-          ColElLFfoul.Item(i) = Calcul_Insertion_Droit(Lg_AAu, Lg_Sol_JEU_ID, Ordre.Premier)
-          Pt_Fin_Lim_Plt_Ht = Lg_AAu.Pt_HD
-          Pt_Fin_Lim_Plt_Bs = Lg_AAu.Pt_BD
+          ColElLFfoul.Item(i) = Calcul_Insertion_Droit(LgDroit, Lg_Sol_JEU_ID, Ordre.Premier)
+          Pt_Fin_Lim_Plt_Ht = LgDroit.Pt_HD
+          Pt_Fin_Lim_Plt_Bs = LgDroit.Pt_BD
         Else
 
           ' NumOrdre + 1 = NbTotSeg marks the last segment. Its end points overwrite those set
           ' by segment 0, so they record where the stringer ends.
-          If (NbTotSeg = Lg_AAu.NumOrdre + 1) Then
+          If (NbTotSeg = LgDroit.NumOrdre + 1) Then
 
             ' Late bound like arcF1, so the previous element must expose Lg_Fin.
-            arcF2 = (ColElLFfoul.Item(Lg_AAu.NumOrdre - 1))
+            arcF2 = (ColElLFfoul.Item(LgDroit.NumOrdre - 1))
             'Ce qu'il faut savoir c'est que cette fonction recalcule 
             'la géométrie du deuxième arc-fils à partir du premier
             'et que donc il est préférable de renouveler le retour 
             'de cette fonction dans la collection en tout premier lieu
             'ceci pour ne pas oublier
-            Lg_AAu = Calcul_Insertion_Droit(Lg_AAu, arcF2.Lg_Fin, Ordre.Dernier) 'Class forcément LgFl
-            ' These are read after Lg_AAu is reassigned, so they come from the recomputed
+            LgDroit = Calcul_Insertion_Droit(LgDroit, arcF2.Lg_Fin, Ordre.Dernier) 'Class forcément LgFl
+            ' These are read after LgDroit is reassigned, so they come from the recomputed
             ' segment.
-            Pt_Fin_Lim_Plt_Ht = Lg_AAu.Pt_HD
-            Pt_Fin_Lim_Plt_Bs = Lg_AAu.Pt_BD
-            ColElLFfoul.Item(i) = Lg_AAu
+            Pt_Fin_Lim_Plt_Ht = LgDroit.Pt_HD
+            Pt_Fin_Lim_Plt_Bs = LgDroit.Pt_BD
+            ColElLFfoul.Item(i) = LgDroit
           Else
-            arcF2 = (ColElLFfoul.Item(Lg_AAu.NumOrdre - 1))
+            arcF2 = (ColElLFfoul.Item(LgDroit.NumOrdre - 1))
             'Ce qu'il faut savoir c'est que cette fonction recalcule 
             'la géométrie du deuxième arc-fils à partir du premier
             'et que donc il est préférable de renouveler le retour 
             'de cette fonction dans la collection en tout premier lieu
             'ceci pour ne pas oublier
-            ColElLFfoul.Item(i) = Calcul_Insertion_Droit(Lg_AAu, arcF2.Lg_Fin, Ordre.Intermédiaire) 'Class forcément LgFl
+            ColElLFfoul.Item(i) = Calcul_Insertion_Droit(LgDroit, arcF2.Lg_Fin, Ordre.Intermédiaire) 'Class forcément LgFl
           End If
         End If
       End If ' de la deuxième demi-boucle (pour les segments droits)

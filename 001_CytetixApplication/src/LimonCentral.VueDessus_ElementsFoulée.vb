@@ -112,15 +112,15 @@ Partial Public Class LimonCentral
                 Dim CollCurSup As DBObjectCollection = DroiteArc_Int_VerPrlAxe.GetOffsetCurves(-Ep_Tole)
                 Dim DroiteArc_Sup_VerPrlAxe As Line = DirectCast(CollCurSup(0), Line)
                 Dim CollPtInterSossup00Sultime As New Point3dCollection
-                Dim PtInterDroiteGabThSup00Sultime As Point3d
-                Dim PtInterDroiteGabThSup00Sultime2a3 As IntPtr
-                Dim PtInterDroiteGabThSup00Sultime3a3 As IntPtr
+                Dim PtInterSuppRaid As Point3d
+                Dim Ptinter As IntPtr
+                Dim Macroptr As IntPtr
                 Dim CollPtInterSuppRaid As New Point3dCollection
-                DroiteGab_Inf_HorEp.IntersectWith(DroiteArc_Sup_VerPrlAxe, Intersect.ExtendBoth, CollPtInterSuppRaid, PtInterDroiteGabThSup00Sultime2a3, PtInterDroiteGabThSup00Sultime3a3)
+                DroiteGab_Inf_HorEp.IntersectWith(DroiteArc_Sup_VerPrlAxe, Intersect.ExtendBoth, CollPtInterSuppRaid, Ptinter, Macroptr)
                 If CollPtInterSuppRaid.Count > 0 Then
-                    PtInterDroiteGabThSup00Sultime = CollPtInterSuppRaid(0)
+                    PtInterSuppRaid = CollPtInterSuppRaid(0)
                 End If
-                Dim Long_SuPMar_Raid As Double = DroiteArc_Sup_VerPrlAxe.GetDistAtPoint(PtInterDroiteGabThSup00Sultime)
+                Dim Long_SuPMar_Raid As Double = DroiteArc_Sup_VerPrlAxe.GetDistAtPoint(PtInterSuppRaid)
                 ' The stiffener length is the part of the offset line beyond the intersection,
                 ' less the clearance S_LIM_JEURAID.
                 Dim Lg_Raid As Double = DroiteArc_Sup_VerPrlAxe.Length - Long_SuPMar_Raid - Epaisse_Jeu_raid

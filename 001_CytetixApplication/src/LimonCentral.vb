@@ -336,10 +336,10 @@ Partial Public Class LimonCentral
             Marche1 = TransGiron.GetObject(id1, OpenMode.ForRead)
 
             If TypeOf (Marche0) Is Curve And TypeOf (Marche1) Is Curve Then
-                Dim Maudine As Curve
+                Dim Crb_Marche1 As Curve
 
-                Maudine = Marche1
-                LgFl.IntersectWith(Maudine, Intersect.OnBothOperands, Giron1, GSun, GSub)
+                Crb_Marche1 = Marche1
+                LgFl.IntersectWith(Crb_Marche1, Intersect.OnBothOperands, Giron1, GSun, GSub)
                 ' Kept as the result when step 1 has no crossing with the walking line, so Giron
                 ' then becomes 100000.
                 Dim dstCurv As Double = 100000.0
@@ -380,7 +380,7 @@ Partial Public Class LimonCentral
     Private Sub Dessine_Platine_Haute()
 
         Dim planx As CoordinateSystem3d
-        Dim YYYY As Double
+        Dim Y_Milieu As Double
 
         'Lecture des paramètres initiaux
         Dim HautPlatinHaute As Double = ColParams("S_FIX_PLT_HT-2")
@@ -401,17 +401,17 @@ Partial Public Class LimonCentral
 
         'calcul pour alignage centré des platines
         If Pt_Fin_Rec_Haut.Y > Pt_Fin_Rec_Bas.Y Then
-            ' YYYY is the midpoint of the two Y values whichever is higher, e.g. 100 and 40 give
-            ' 70.
+            ' Y_Milieu is the midpoint of the two Y values whichever is higher, e.g. 100 and 40
+            ' give 70.
             Dim EcartHt As Double = Pt_Fin_Rec_Haut.Y - Pt_Fin_Rec_Bas.Y
-            YYYY = Pt_Fin_Rec_Bas.Y + (EcartHt / 2)
+            Y_Milieu = Pt_Fin_Rec_Bas.Y + (EcartHt / 2)
         Else
             Dim EcartHt As Double = Pt_Fin_Rec_Bas.Y - Pt_Fin_Rec_Haut.Y
-            YYYY = Pt_Fin_Rec_Haut.Y + (EcartHt / 2)
+            Y_Milieu = Pt_Fin_Rec_Haut.Y + (EcartHt / 2)
         End If
 
         'Point3d de la platine haute de vue de dessous, pour alignement 
-        Ptf3d = New Point3d(Pt_Fin_Rec_Haut.X, YYYY, Pt_Fin_Rec_Haut.Z)
+        Ptf3d = New Point3d(Pt_Fin_Rec_Haut.X, Y_Milieu, Pt_Fin_Rec_Haut.Z)
 
         'Creation polyline platine haute de vue de dessous, pour alignement 
         Dim polyH As New Polyline 'Sert à aligner
@@ -451,8 +451,8 @@ Partial Public Class LimonCentral
         Dim polyH2 As New Polyline
 
         ' The elevation plate has the plan height and thickness Ep. Its top sits half that height
-        ' above YYYY, so it is centred on YYYY at the X of Pt_Fin_Rec_Haut, without the Depl
-        ' shift.
+        ' above Y_Milieu, so it is centred on Y_Milieu at the X of Pt_Fin_Rec_Haut, without the
+        ' Depl shift.
         PtH2d = New Point2d(Ptf3d.X, Ptf3d.Y + ((HautPlatinHaute + (2 * (EcartEntrePerçagePlatinHaute))) / 2))
         polyH2.AddVertexAt(polyH2.NumberOfVertices, PtH2d, 0, 0, 0)
 

@@ -26,21 +26,21 @@ Public Class myCommandes
             Dim acBlkTbl As BlockTable = acTrans.GetObject(acCurDb.BlockTableId, OpenMode.ForRead)
             'Open the Block table record Model space for write
             Dim acBlkTblRec As BlockTableRecord = acTrans.GetObject(acBlkTbl(BlockTableRecord.ModelSpace), OpenMode.ForWrite)
-            Dim sThe_5_LeftJustifications() As String = {"Left", "Center", "Right"}
+            Dim sJustifications() As String = {"Left", "Center", "Right"}
             ' Cast to TextHorizontalMode these give TextLeft, TextCenter and TextRight, matching
             ' the strings above by position.
-            Dim iTheThree() As Integer = {0, 1, 2}
+            Dim iHorizontalModes() As Integer = {0, 1, 2}
             ' Each text starts 3 units above the previous one: y = 3, 6 and 9.
             Dim ptStart As New Point3d(3, 3, 0)
             Dim ptAlign As Point3d = ptStart
             Dim iIndex As Integer = 0
-            For Each sTempStr As String In sThe_5_LeftJustifications
+            For Each sTempStr As String In sJustifications
                 Dim acDBText As New DBText()
                 acDBText.SetDatabaseDefaults()
                 acDBText.Position = ptStart
                 acDBText.Height = 0.5
                 acDBText.TextString = sTempStr
-                acDBText.HorizontalMode = iTheThree(iIndex)
+                acDBText.HorizontalMode = iHorizontalModes(iIndex)
                 ' Left text is placed by Position; the other horizontal modes are placed by
                 ' AlignmentPoint, so it must be set for them.
                 If acDBText.HorizontalMode <> TextHorizontalMode.TextLeft Then

@@ -125,14 +125,14 @@ Public Class Ces_Trigonométrique
         z_maxMax = Double.MinValue
 
         For Each ele As Entity In Col_Obj
-            Dim EngSlot As Extents3d = ele.GeometricExtents
-            If x_minMin > EngSlot.MinPoint.X Then x_minMin = EngSlot.MinPoint.X
-            If y_minMin > EngSlot.MinPoint.Y Then y_minMin = EngSlot.MinPoint.Y
-            If z_minMin > EngSlot.MinPoint.Z Then z_minMin = EngSlot.MinPoint.Z
+            Dim Encombre_Ele As Extents3d = ele.GeometricExtents
+            If x_minMin > Encombre_Ele.MinPoint.X Then x_minMin = Encombre_Ele.MinPoint.X
+            If y_minMin > Encombre_Ele.MinPoint.Y Then y_minMin = Encombre_Ele.MinPoint.Y
+            If z_minMin > Encombre_Ele.MinPoint.Z Then z_minMin = Encombre_Ele.MinPoint.Z
 
-            If x_maxMax < EngSlot.MaxPoint.X Then x_maxMax = EngSlot.MaxPoint.X
-            If y_maxMax < EngSlot.MaxPoint.Y Then y_maxMax = EngSlot.MaxPoint.Y
-            If z_maxMax < EngSlot.MaxPoint.Z Then z_maxMax = EngSlot.MaxPoint.Z
+            If x_maxMax < Encombre_Ele.MaxPoint.X Then x_maxMax = Encombre_Ele.MaxPoint.X
+            If y_maxMax < Encombre_Ele.MaxPoint.Y Then y_maxMax = Encombre_Ele.MaxPoint.Y
+            If z_maxMax < Encombre_Ele.MaxPoint.Z Then z_maxMax = Encombre_Ele.MaxPoint.Z
         Next
 
         Dim Pt_MIn As New Point3d(x_minMin, y_minMin, z_minMin)
