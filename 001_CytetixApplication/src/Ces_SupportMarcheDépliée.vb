@@ -699,8 +699,6 @@ Public Class Ces_SupportMarcheDépliée
     Private Sub MirrorTousElementsResultats()
 
 
-        Dim DBpl As New DBObjectCollection
-
         Dim ext3d As Extents3d = Me._Pl_Sup_Dépliée.GeometricExtents
 
         Dim Mtx3d As Matrix3d = Matrix3d.Mirroring(New Line3d(ext3d.MinPoint, Ces_Geometrie.Ces_Trigonométrique.Calcul_Pt_HautGauche(ext3d)))
@@ -714,13 +712,9 @@ Public Class Ces_SupportMarcheDépliée
         Dim cpt As Integer
         cpt = 0
 
-        Dim PtTmp As Point3d
-
         Dim PlMirror As New Polyline
 
         Do While cpt < PlTemp.NumberOfVertices
-
-            PtTmp = PlTemp.GetPoint3dAt(cpt)
 
             ' The vertices are copied into a new closed polyline with each bulge sign flipped.
             ' Z is dropped, and the copy takes the default normal and elevation of a new
@@ -922,7 +916,6 @@ Public Class Ces_SupportMarcheDépliée
         End If
 
         Dim pt_inter3d As Point3d = Pl.GetPointAtDist(DstTot)
-        Dim Dst3d As Double = Pt_Inter.DistanceTo(pt_inter3d)
         'donne vecteur pour déplacer la ligne profondeur sur le point d'intersection
         Dim Vect1 As Vector3d = Pt_Inter.GetVectorTo(pt_inter3d)
 
@@ -1466,9 +1459,8 @@ Public Class Ces_SupportMarcheDépliée
                 ' make Add throw an ArgumentException.
                 Dim ListOrder As New SortedDictionary(Of Double, Point3d)
                 For Each pt As Point3d In PtsIntersect
-                    Dim pt3d As Point3d = pt
-                    Dim Dst As Double = pt3d.DistanceTo(Pt_Proche)
-                    ListOrder.Add(Dst, pt3d)
+                    Dim Dst As Double = pt.DistanceTo(Pt_Proche)
+                    ListOrder.Add(Dst, pt)
                 Next
                 Return ListOrder.ElementAtOrDefault(0).Value
 

@@ -359,10 +359,8 @@ Partial Public Class LimonCentral
         Dim colsuvpltmarchsansVC As DBObjectCollection = New DBObjectCollection
         Dim platmarche As Polyline
         Dim plmarchevc As Polyline
-        Dim lgdrtmarche1 As Line
         Dim lgdrtmarche2 As Line
         Dim lgdrtmarche3 As Line
-        Dim lgnzmarche1 As Line
         Dim lgnzmarche2 As Line
         Dim lgnzmarche3 As Line
         Dim polyplatsup As Polyline
@@ -384,8 +382,6 @@ Partial Public Class LimonCentral
 
                 'tracer les lignes de reperage
                 'tracer la ligne de repere de dos de marche
-                lgdrtmarche1 = supdep.Lg_Dm
-
                 ' The reference marks are stubs 60 long at each end of Lg_Dm, not the full line.
                 ' On a Line the parameter runs from 0 to Length, so Length - 60 lies 60 before the
                 ' end. The line must be at least 60 long.
@@ -400,8 +396,6 @@ Partial Public Class LimonCentral
                 Trans.AddNewlyCreatedDBObject(lgdrtmarche3, True)
 
                 'ligne de repere de nez de marche 
-                lgnzmarche1 = supdep.Lg_Nm
-
                 ' These are the same 60-long stubs, taken at both ends of Lg_Nm.
                 lgnzmarche2 = New Line(supdep.Lg_Nm.StartPoint, supdep.Lg_Nm.GetPointAtDist(60))
                 lgnzmarche3 = New Line(supdep.Lg_Nm.EndPoint, supdep.Lg_Nm.GetPointAtParameter(supdep.Lg_Nm.Length - 60))

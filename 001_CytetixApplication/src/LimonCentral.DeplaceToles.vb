@@ -286,7 +286,6 @@ Partial Public Class LimonCentral
                 ' elements.
                 NumMarche += MyArc.NumMarche
                 Dim Arc As Arc = MyArc.Ent
-                Arc = Arc
                 ' The outer faces sit at plus and minus half of Prof_Lg, and the inner faces are
                 ' Ep_Tole closer to the arc. Item(0) expects each offset to yield at least one
                 ' curve.
@@ -344,11 +343,11 @@ Partial Public Class LimonCentral
                         ' The offset is the height minus the plate thickness, e.g. 1000 and 40
                         ' give -960. The thickness key depends on the top plate's flag
                         ' S_FIX_PLT_HT_FLG-2, and a missing key throws.
-                        Dim ColSecCar1 As DBObjectCollection = CType(MyLine, Curve).GetOffsetCurves(-(S_LIM_GARD_HTE - S_FIX_PLT_EP))
+                        Dim ColSecCar1 As DBObjectCollection = MyLine.GetOffsetCurves(-(S_LIM_GARD_HTE - S_FIX_PLT_EP))
                         MyLg.OffSet_Der_Lg_Jeu_Haut = ColSecCar1.Item(0)
                     Else
                         Dim S_FIX_PLT_EP As Double = ColParams.Item("S_STD_EP")
-                        Dim ColSecCar1 As DBObjectCollection = CType(MyLine, Curve).GetOffsetCurves(-(S_LIM_GARD_HTE - S_FIX_PLT_EP))
+                        Dim ColSecCar1 As DBObjectCollection = MyLine.GetOffsetCurves(-(S_LIM_GARD_HTE - S_FIX_PLT_EP))
                         MyLg.OffSet_Der_Lg_Jeu_Haut = ColSecCar1.Item(0)
                     End If
                 End If

@@ -310,12 +310,10 @@ Partial Public Class LimonCentral
                     'Si PointInterSection  > 0 alors on teste si la distance au début de la ligne du foulage est plus lointaine.
                     Dim DistPoint1 As Double = 9999
                     Dim tDistPoint As Double
-                    For Each PleaseWork As Point3d In PointInterSection
-                        Dim pt As Point3d = PleaseWork
+                    For Each pt As Point3d In PointInterSection
                         ' Projecting first keeps GetDistAtPoint from receiving a crossing that
                         ' sits just off the curve.
                         Dim ProjOnCurve As Point3d = LgFl.GetClosestPointTo(pt, False)
-                        tDistPoint = LgFl.GetDistAtPoint(ProjOnCurve)
                         If bConnectGauchTemp = True Then
                             tDistPoint = LgFl.GetDistAtPoint(ProjOnCurve)
                         Else
@@ -364,9 +362,7 @@ Partial Public Class LimonCentral
                                 If PointInterSection1.Count > 0 Then
                                     Dim DistPoint2 As Double = 9999
                                     Dim tDistPoint1 As Double
-                                    For Each PleaseWork As Point3d In PointInterSection1
-                                        Dim pt As Point3d = PleaseWork
-                                        tDistPoint1 = LgFl.GetDistAtPoint(pt)
+                                    For Each pt As Point3d In PointInterSection1
                                         If bConnectGauchTemp = True Then
                                             tDistPoint1 = LgFl.GetDistAtPoint(pt)
                                         Else
@@ -411,7 +407,6 @@ Partial Public Class LimonCentral
                     DistPtgchDeb = DistPtgchFin
                     DistPoint = PointInterSection(1)
                 Else
-                    DistPtgchDeb = DistPtgchDeb
                     DistPoint = PointInterSection(0)
                 End If
                 Dim LId As Double = LgFl.GetDistAtPoint(LgFl.EndPoint)

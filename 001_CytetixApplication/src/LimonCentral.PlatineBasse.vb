@@ -103,7 +103,6 @@ Partial Public Class LimonCentral
 
             'Platine vue de dessus
             Dim Pl_VD As New Polyline
-            Dim col_Pt_Base_VD As New Point3dCollection
 
             'Création polyligne dans le MCS
             Dim Pt_Insertion2d As Point2d
@@ -234,8 +233,6 @@ Partial Public Class LimonCentral
         PtB2 = New Point3d(Xmini, Ymaxi, 0.0)
         PtB3 = New Point3d(Xmaxi, Ymaxi, 0.0)
         PtB4 = New Point3d(Xmaxi, Ymini, 0.0)
-
-        Dim PtX As New Point3d(Xmaxi, 0.0, 0.0)
 
         ' Corner order is (Xmin,Ymin), (Xmin,Ymax), (Xmax,Ymax), (Xmax,Ymin).
         collection_retour.Add(PtB1)

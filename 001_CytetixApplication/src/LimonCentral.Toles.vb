@@ -24,14 +24,7 @@ Partial Public Class LimonCentral
 
     ' Walks the segments in key order. Each ArcFl gets its starter outlines, upper and lower
     ' plates and a hatched front-view boundary, all added to the drawing. Each LgFl is only
-    ' repositioned from its predecessor. Trans must be open, BlcTabRec open for write, and
-    ' Poly_Marches_ID must refer to a Polyline, or this assignment fails at run time.
-    Dim PolyTease As Polyline
-    PolyTease = Trans.GetObject(Poly_Marches_ID, OpenMode.ForRead)
-    Dim LE As Extents3d = PolyTease.GeometricExtents
-
-    Dim Pt As New Point3d
-
+    ' repositioned from its predecessor. Trans must be open and BlcTabRec open for write.
     Dim i As Integer
 
     Dim Ratio As Double
@@ -44,7 +37,6 @@ Partial Public Class LimonCentral
 
     Dim d As Double
     Dim BoutUn, BoutDeux As Arc
-    Dim LeFfExtents As Extents3d
     Dim HatchFF As Hatch
     Dim LFF As ArcFl
     Dim Ratio10 As Double
@@ -164,13 +156,11 @@ Partial Public Class LimonCentral
 
         Arc_RayonVD = Ces_Arc.MakeArc(Pt_AttStart, Arc_RayonVD.StartPoint, Pt_AttEnd, LFF.Rayon_VD)
 
-        coll = New DBObjectCollection()
         ' Offsets of ±(Prof_Lg / 2 - Ep_Tole) give two plate faces Prof_Lg - 2 × Ep_Tole apart.
         ' Prof_Lg 100 and Ep_Tole 5 give ±45, so the faces are 90 apart. Reading coll(0) needs
         ' the offset to return at least one curve.
         coll = Arc_RayonVD.GetOffsetCurves((Prof_Lg / 2) - Ep_Tole)
         BoutUn = coll(0)
-        coll = New DBObjectCollection()
         coll = Arc_RayonVD.GetOffsetCurves(-((Prof_Lg / 2) - Ep_Tole))
         BoutDeux = coll(0)
 
@@ -195,7 +185,6 @@ Partial Public Class LimonCentral
         ToleVD.JoinEntities(BoutDr)
         LFF.ToleSup = ToleVD
 
-        LeFfExtents = ToleVD.GeometricExtents
         'Construction de l'arc de base
         'qui servira à la construction de l'arc de rayon DV
         '----------------------------------------------------------------------
@@ -256,10 +245,8 @@ Partial Public Class LimonCentral
 
         '==============================================
         'Construction des âmes
-        coll = New DBObjectCollection()
         coll = Arc_RayonVD.GetOffsetCurves((Prof_Lg / 2) - Ep_Tole)
         BoutUn = coll(0)
-        coll = New DBObjectCollection()
         coll = Arc_RayonVD.GetOffsetCurves(-((Prof_Lg / 2) - Ep_Tole))
         BoutDeux = coll(0)
 

@@ -111,7 +111,6 @@ Partial Public Class LimonCentral
                 ' Pt_Amorce_00_HG.
                 Dim CollCurSup As DBObjectCollection = DroiteArc_Int_VerPrlAxe.GetOffsetCurves(-Ep_Tole)
                 Dim DroiteArc_Sup_VerPrlAxe As Line = DirectCast(CollCurSup(0), Line)
-                Dim CollPtInterSossup00Sultime As New Point3dCollection
                 Dim PtInterSuppRaid As Point3d
                 Dim Ptinter As IntPtr
                 Dim Macroptr As IntPtr
@@ -146,7 +145,6 @@ Partial Public Class LimonCentral
                 PL_Raidi.Closed = True
                 ElemArcFl.Raid_PL = PL_Raidi
                 Angle = Math.Ceiling(ConvertionRadianDegre(ElemArcFl.Ent.TotalAngle))
-                Dim Tole As Double = Tolerance.Global.EqualPoint
                 Angle = Math.Round(Angle, 8, MidpointRounding.AwayFromZero)
                 ' The angle is rounded up to whole degrees before dividing. For example, 90.3°
                 ' becomes 91, and with Raid_Coef = 30 that gives 3.03, so 3 stiffeners. CInt

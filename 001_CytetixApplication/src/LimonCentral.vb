@@ -379,7 +379,6 @@ Partial Public Class LimonCentral
 
     Private Sub Dessine_Platine_Haute()
 
-        Dim planx As CoordinateSystem3d
         Dim Y_Milieu As Double
 
         'Lecture des paramètres initiaux
@@ -429,18 +428,13 @@ Partial Public Class LimonCentral
         polyH.Closed = True
 
         Dim BBox As Autodesk.AutoCAD.DatabaseServices.Extents3d = polyH.GeometricExtents
-        Dim Paux As Point3d = BBox.MaxPoint
-        Dim Lg As Double = Paux.X - BBox.MinPoint.X
+        Dim Lg As Double = BBox.MaxPoint.X - BBox.MinPoint.X
         Dim Ht As Double = BBox.MaxPoint.Y - BBox.MinPoint.Y
         Dim Pt As Point3d = New Point3d(BBox.MinPoint.X + Lg / 2, BBox.MinPoint.Y + Ht / 2, 0)
 
         'Détermination du Vector de déplacement de la polyline pour alignement 
         Depl = New Vector3d(Prof_Lg + 300, 0, 0)
         Vect = (Pt.GetVectorTo(Ptf3d)) + Depl
-
-        Dim matT As Matrix3d
-        matT = Doc.Editor.CurrentUserCoordinateSystem
-        planx = matT.CoordinateSystem3d
 
         'Traslation de la polyline haute
         polyH.TransformBy(Matrix3d.Displacement(Vect))

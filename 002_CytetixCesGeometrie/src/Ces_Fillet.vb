@@ -110,7 +110,6 @@ Public Class Ces_Fillet
                 Dim H As Double = valeurRayon / Math.Sin(centre_div2)
                 Dim A As Double = Math.Sqrt(H ^ 2 - valeurRayon ^ 2)
                 Dim Centrepoint As Point3d = Ces_Trigonométrique.PolarPoint(InterPt, angleStart, H)
-                Dim L3pt As Point3d = Ces_Trigonométrique.PolarPoint(InterPt, angleStart, H - valeurRayon)
                 Dim T1 As Point3d = Ces_Trigonométrique.PolarPoint(InterPt, angle, A)
                 Dim T2 As Point3d = Ces_Trigonométrique.PolarPoint(InterPt, ang, A)
 
@@ -145,8 +144,8 @@ Public Class Ces_Fillet
 
             Dim L1 As Line
             Dim L2 As Line
-            L1 = TryCast(Lg1, Line)
-            L2 = TryCast(lg2, Line)
+            L1 = Lg1
+            L2 = lg2
 
 
             Dim pc As New Point3dCollection()
@@ -183,7 +182,6 @@ Public Class Ces_Fillet
             Dim H As Double = valeurRayon / Math.Sin(centre_div2)
             Dim A As Double = Math.Sqrt(H ^ 2 - valeurRayon ^ 2)
             Dim Centrepoint As Point3d = Ces_Trigonométrique.PolarPoint(InterPt, angleStart, H)
-            Dim L3pt As Point3d = Ces_Trigonométrique.PolarPoint(InterPt, angleStart, H - valeurRayon)
             Dim T1 As Point3d = Ces_Trigonométrique.PolarPoint(InterPt, angle, A)
             Dim T2 As Point3d = Ces_Trigonométrique.PolarPoint(InterPt, ang, A)
 
