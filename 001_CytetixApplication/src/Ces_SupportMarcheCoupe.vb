@@ -561,7 +561,7 @@ Public Class Ces_SupportMarcheCoupe
         Dim X4_Signe, P_mc As Double
         If Sens = Ces_MarcheVueCoupe.Monter.Montée_Gauche Then
             Dim rgPt As New Point3dCollection
-            Lg_Lim_Decal.IntersectWith(Lg_Smp2_Smp4, Intersect.ExtendBoth, rgPt, 0, 0)
+            Lg_Lim_Decal.IntersectWith(Lg_Smp2_Smp4, Intersect.ExtendBoth, rgPt, IntPtr.Zero, IntPtr.Zero)
             If rgPt.Count > 0 Then
                 Dim SMP2fi As Point3d = rgPt.Item(0)
                 Dim X As Double = SMP2fi.X
@@ -576,7 +576,7 @@ Public Class Ces_SupportMarcheCoupe
             Dim rgPt As New Point3dCollection
             ' ExtendBoth intersects the infinite lines. When they are parallel no point comes back
             ' and X4 is 0.
-            Lg_Lim_Decal.IntersectWith(Lg_Smp1_Smp3, Intersect.ExtendBoth, rgPt, 0, 0)
+            Lg_Lim_Decal.IntersectWith(Lg_Smp1_Smp3, Intersect.ExtendBoth, rgPt, IntPtr.Zero, IntPtr.Zero)
             If rgPt.Count > 0 Then
                 Dim SMP2fi As Point3d = rgPt.Item(0)
                 Dim X As Double = SMP2fi.X
@@ -600,7 +600,7 @@ Public Class Ces_SupportMarcheCoupe
         Dim X5_Signe, P_mc As Double
         If Sens = Ces_MarcheVueCoupe.Monter.Montée_Gauche Then
             Dim rgPt As New Point3dCollection
-            Lg_Lim_Decal.IntersectWith(Lg_Smp1_Smp3, Intersect.ExtendBoth, rgPt, 0, 0)
+            Lg_Lim_Decal.IntersectWith(Lg_Smp1_Smp3, Intersect.ExtendBoth, rgPt, IntPtr.Zero, IntPtr.Zero)
             If rgPt.Count > 0 Then
                 Dim SMP3fi As Point3d = rgPt.Item(0)
                 Dim X As Double = SMP3fi.X
@@ -614,7 +614,7 @@ Public Class Ces_SupportMarcheCoupe
             Dim rgPt As New Point3dCollection
             ' Same as X4 but with the Smp2–Smp4 fibre line, measured from the step's left edge
             ' without subtracting X3.
-            Lg_Lim_Decal.IntersectWith(Lg_Smp2_Smp4, Intersect.ExtendBoth, rgPt, 0, 0)
+            Lg_Lim_Decal.IntersectWith(Lg_Smp2_Smp4, Intersect.ExtendBoth, rgPt, IntPtr.Zero, IntPtr.Zero)
             If rgPt.Count > 0 Then
                 Dim SMP3fi As Point3d = rgPt.Item(0)
                 Dim X As Double = SMP3fi.X

@@ -768,7 +768,7 @@ Public Class Ces_SupportMarcheDépliée
         Dim Ang As Double = lg3.Angle
 
         Dim AngRot As Double = (Math.PI / 2) - Ang
-        Dim Mtx3D As Matrix3d = Matrix3d.Rotation(AngRot, New Vector3d(0, 0, 1), Pt1)
+        Dim Mtx3D As Matrix3d = Matrix3d.Rotation(AngRot, Vector3d.ZAxis, Pt1)
 
         Return Mtx3D
 
@@ -844,14 +844,14 @@ Public Class Ces_SupportMarcheDépliée
         LgLgFl = LgCol.Item(0)
 
         LgLgFl.TransformBy(Matrix3d.Rotation(Math.PI / 2,
-                                           New Vector3d(0, 0, 1),
+                                           Vector3d.ZAxis,
                                            LgLgFl.StartPoint))
 
         Pt_Gauche_LgFoul = LgLgFl.EndPoint
 
         ' Turning −π from the +90° position lands at −90°.
         LgLgFl.TransformBy(Matrix3d.Rotation(-Math.PI,
-                                          New Vector3d(0, 0, 1),
+                                          Vector3d.ZAxis,
                                           LgLgFl.StartPoint))
 
         Pt_Droit_LgFoul = LgLgFl.EndPoint
@@ -1354,7 +1354,7 @@ Public Class Ces_SupportMarcheDépliée
     ''' </summary>
     Private Function CalculPente(ByVal Dst_decal1 As Double, ByVal PenteVCAng As Double, ByVal penteLgFlLim As Double) As Double
 
-        Dim Pt0 As New Point3d(0, 0, 0)
+        Dim Pt0 As Point3d = Point3d.Origin
         Dim Pt1 As New Point3d(-Dst_decal1, 0, 0)
 
         Dim L1 As New Line(Pt0, Pt1)

@@ -741,73 +741,73 @@ Partial Public Class LimonCentral
 
                 Dim lgffoulcourbeEx As ArcFl = CType(ColElLFfoul(idxcposdef), ArcFl)
 
-                TbDonnee.Add(New TypedValue(5016))
+                TbDonnee.Add(New TypedValue(LispDataType.ListBegin))
 
-                TbDonnee.Add(New TypedValue(5016))
-                TbDonnee.Add(New TypedValue(5005, lgffoulcourbeEx.TypeEl))
+                TbDonnee.Add(New TypedValue(LispDataType.ListBegin))
+                TbDonnee.Add(New TypedValue(LispDataType.Text, lgffoulcourbeEx.TypeEl))
 
-                TbDonnee.Add(New TypedValue(5017))
+                TbDonnee.Add(New TypedValue(LispDataType.ListEnd))
 
-                TbDonnee.Add(New TypedValue(5016))
+                TbDonnee.Add(New TypedValue(LispDataType.ListBegin))
 
-                TbDonnee.Add(New TypedValue(5006, lgffoulcourbeEx.Pl_00.ObjectId))
+                TbDonnee.Add(New TypedValue(LispDataType.ObjectId, lgffoulcourbeEx.Pl_00.ObjectId))
 
-                TbDonnee.Add(New TypedValue(5017))
+                TbDonnee.Add(New TypedValue(LispDataType.ListEnd))
 
 
-                TbDonnee.Add(New TypedValue(5016))
+                TbDonnee.Add(New TypedValue(LispDataType.ListBegin))
 
-                TbDonnee.Add(New TypedValue(5006, lgffoulcourbeEx.PL_10.ObjectId))
+                TbDonnee.Add(New TypedValue(LispDataType.ObjectId, lgffoulcourbeEx.PL_10.ObjectId))
 
-                TbDonnee.Add(New TypedValue(5017))
+                TbDonnee.Add(New TypedValue(LispDataType.ListEnd))
 
-                TbDonnee.Add(New TypedValue(5016))
+                TbDonnee.Add(New TypedValue(LispDataType.ListBegin))
 
-                TbDonnee.Add(New TypedValue(5006, lgffoulcourbeEx.ToleSup.ObjectId))
+                TbDonnee.Add(New TypedValue(LispDataType.ObjectId, lgffoulcourbeEx.ToleSup.ObjectId))
 
-                TbDonnee.Add(New TypedValue(5017))
+                TbDonnee.Add(New TypedValue(LispDataType.ListEnd))
 
-                TbDonnee.Add(New TypedValue(5016))
+                TbDonnee.Add(New TypedValue(LispDataType.ListBegin))
 
-                TbDonnee.Add(New TypedValue(5006, lgffoulcourbeEx.ToleInf.ObjectId))
+                TbDonnee.Add(New TypedValue(LispDataType.ObjectId, lgffoulcourbeEx.ToleInf.ObjectId))
 
-                TbDonnee.Add(New TypedValue(5017))
+                TbDonnee.Add(New TypedValue(LispDataType.ListEnd))
 
-                TbDonnee.Add(New TypedValue(5016))
+                TbDonnee.Add(New TypedValue(LispDataType.ListBegin))
 
-                TbDonnee.Add(New TypedValue(5006, lgffoulcourbeEx.Raid_PL.ObjectId))
+                TbDonnee.Add(New TypedValue(LispDataType.ObjectId, lgffoulcourbeEx.Raid_PL.ObjectId))
 
-                TbDonnee.Add(New TypedValue(5010, lgffoulcourbeEx.Raid_NB))
-                TbDonnee.Add(New TypedValue(5009, lgffoulcourbeEx.Raid_Pt_Insert_NB))
+                TbDonnee.Add(New TypedValue(LispDataType.Int32, lgffoulcourbeEx.Raid_NB))
+                TbDonnee.Add(New TypedValue(LispDataType.Point3d, lgffoulcourbeEx.Raid_Pt_Insert_NB))
 
-                TbDonnee.Add(New TypedValue(5017))
+                TbDonnee.Add(New TypedValue(LispDataType.ListEnd))
 
-                TbDonnee.Add(New TypedValue(5016))
+                TbDonnee.Add(New TypedValue(LispDataType.ListBegin))
 
-                TbDonnee.Add(New TypedValue(5006, lgffoulcourbeEx.Gab_RoulageExt.ObjectId))
-                TbDonnee.Add(New TypedValue(5017))
+                TbDonnee.Add(New TypedValue(LispDataType.ObjectId, lgffoulcourbeEx.Gab_RoulageExt.ObjectId))
+                TbDonnee.Add(New TypedValue(LispDataType.ListEnd))
 
-                TbDonnee.Add(New TypedValue(5016))
+                TbDonnee.Add(New TypedValue(LispDataType.ListBegin))
 
-                TbDonnee.Add(New TypedValue(5006, lgffoulcourbeEx.Gab_RoulageInt.ObjectId))
+                TbDonnee.Add(New TypedValue(LispDataType.ObjectId, lgffoulcourbeEx.Gab_RoulageInt.ObjectId))
 
-                TbDonnee.Add(New TypedValue(5017))
+                TbDonnee.Add(New TypedValue(LispDataType.ListEnd))
 
-                TbDonnee.Add(New TypedValue(5016))
+                TbDonnee.Add(New TypedValue(LispDataType.ListBegin))
 
-                TbDonnee.Add(New TypedValue(5006, lgffoulcourbeEx.offset10_LG_DR_Dep.ObjectId))
-                TbDonnee.Add(New TypedValue(5006, lgffoulcourbeEx.offset10_LG_GC_Dep.ObjectId))
+                TbDonnee.Add(New TypedValue(LispDataType.ObjectId, lgffoulcourbeEx.offset10_LG_DR_Dep.ObjectId))
+                TbDonnee.Add(New TypedValue(LispDataType.ObjectId, lgffoulcourbeEx.offset10_LG_GC_Dep.ObjectId))
 
-                TbDonnee.Add(New TypedValue(5017))
+                TbDonnee.Add(New TypedValue(LispDataType.ListEnd))
 
-                TbDonnee.Add(New TypedValue(5016))
+                TbDonnee.Add(New TypedValue(LispDataType.ListBegin))
 
-                TbDonnee.Add(New TypedValue(5006, lgffoulcourbeEx.offset00_LG_DR_Dep.ObjectId))
-                TbDonnee.Add(New TypedValue(5006, lgffoulcourbeEx.offset00_LG_GC_Dep.ObjectId))
+                TbDonnee.Add(New TypedValue(LispDataType.ObjectId, lgffoulcourbeEx.offset00_LG_DR_Dep.ObjectId))
+                TbDonnee.Add(New TypedValue(LispDataType.ObjectId, lgffoulcourbeEx.offset00_LG_GC_Dep.ObjectId))
 
-                TbDonnee.Add(New TypedValue(5017))
+                TbDonnee.Add(New TypedValue(LispDataType.ListEnd))
 
-                TbDonnee.Add(New TypedValue(5017))
+                TbDonnee.Add(New TypedValue(LispDataType.ListEnd))
 
             ElseIf TypeOf (ColElLFfoul.Item(idxcposdef)) Is LgFl Then
 
@@ -816,21 +816,21 @@ Partial Public Class LimonCentral
                 ' written in this order, not in the order they were moved.
                 Dim lgffoulDroit As LgFl = CType(ColElLFfoul(idxcposdef), LgFl)
 
-                TbDonnee.Add(New TypedValue(5016))
+                TbDonnee.Add(New TypedValue(LispDataType.ListBegin))
                 'on devra passer les 4 points 
-                TbDonnee.Add(New TypedValue(5016))
-                TbDonnee.Add(New TypedValue(5005, lgffoulDroit.TypeEl))
+                TbDonnee.Add(New TypedValue(LispDataType.ListBegin))
+                TbDonnee.Add(New TypedValue(LispDataType.Text, lgffoulDroit.TypeEl))
 
-                TbDonnee.Add(New TypedValue(5017))
+                TbDonnee.Add(New TypedValue(LispDataType.ListEnd))
 
-                TbDonnee.Add(New TypedValue(5016))
-                TbDonnee.Add(New TypedValue(5009, lgffoulDroit.Pt_HG))
-                TbDonnee.Add(New TypedValue(5009, lgffoulDroit.Pt_BG))
-                TbDonnee.Add(New TypedValue(5009, lgffoulDroit.Pt_HD))
-                TbDonnee.Add(New TypedValue(5009, lgffoulDroit.Pt_BD))
-                TbDonnee.Add(New TypedValue(5017))
+                TbDonnee.Add(New TypedValue(LispDataType.ListBegin))
+                TbDonnee.Add(New TypedValue(LispDataType.Point3d, lgffoulDroit.Pt_HG))
+                TbDonnee.Add(New TypedValue(LispDataType.Point3d, lgffoulDroit.Pt_BG))
+                TbDonnee.Add(New TypedValue(LispDataType.Point3d, lgffoulDroit.Pt_HD))
+                TbDonnee.Add(New TypedValue(LispDataType.Point3d, lgffoulDroit.Pt_BD))
+                TbDonnee.Add(New TypedValue(LispDataType.ListEnd))
 
-                TbDonnee.Add(New TypedValue(5017))
+                TbDonnee.Add(New TypedValue(LispDataType.ListEnd))
 
 
             End If
@@ -841,12 +841,12 @@ Partial Public Class LimonCentral
         ' The VD group, (("VD") (start end) ...), is written only when there is at least one pair,
         ' so readers must accept its absence.
         If Not colVD.Count = 0 Then
-            TbDonnee.Add(New TypedValue(5016))
-            TbDonnee.Add(New TypedValue(5016))
+            TbDonnee.Add(New TypedValue(LispDataType.ListBegin))
+            TbDonnee.Add(New TypedValue(LispDataType.ListBegin))
 
-            TbDonnee.Add(New TypedValue(5005, "VD"))
+            TbDonnee.Add(New TypedValue(LispDataType.Text, "VD"))
 
-            TbDonnee.Add(New TypedValue(5017))
+            TbDonnee.Add(New TypedValue(LispDataType.ListEnd))
         End If
 
 
@@ -855,165 +855,165 @@ Partial Public Class LimonCentral
 
         For Each objpr In colVD
 
-            TbDonnee.Add(New TypedValue(5016))
+            TbDonnee.Add(New TypedValue(LispDataType.ListBegin))
 
-            TbDonnee.Add(New TypedValue(5009, objpr.Key))
-            TbDonnee.Add(New TypedValue(5009, objpr.Value))
-            TbDonnee.Add(New TypedValue(5017))
+            TbDonnee.Add(New TypedValue(LispDataType.Point3d, objpr.Key))
+            TbDonnee.Add(New TypedValue(LispDataType.Point3d, objpr.Value))
+            TbDonnee.Add(New TypedValue(LispDataType.ListEnd))
         Next
 
 
         If Not colVD.Count = 0 Then
 
-            TbDonnee.Add(New TypedValue(5017))
+            TbDonnee.Add(New TypedValue(LispDataType.ListEnd))
         End If
 
 
         ' The PLT group is always written: (("PLT") ((PLT1 or STD1 ...) (PLT2 or STD2 ...))). Both
         ' lists opened here are closed only after the second plate section.
-        TbDonnee.Add(New TypedValue(5016))
-        TbDonnee.Add(New TypedValue(5016))
-        TbDonnee.Add(New TypedValue(5005, "PLT"))
-        TbDonnee.Add(New TypedValue(5017))
-        TbDonnee.Add(New TypedValue(5016))
+        TbDonnee.Add(New TypedValue(LispDataType.ListBegin))
+        TbDonnee.Add(New TypedValue(LispDataType.ListBegin))
+        TbDonnee.Add(New TypedValue(LispDataType.Text, "PLT"))
+        TbDonnee.Add(New TypedValue(LispDataType.ListEnd))
+        TbDonnee.Add(New TypedValue(LispDataType.ListBegin))
 
         If ColParams("S_FIX_PLT_HT_FLG") = 1 Then
-            TbDonnee.Add(New TypedValue(5016))
-            TbDonnee.Add(New TypedValue(5005, "PLT1"))
+            TbDonnee.Add(New TypedValue(LispDataType.ListBegin))
+            TbDonnee.Add(New TypedValue(LispDataType.Text, "PLT1"))
 
-            TbDonnee.Add(New TypedValue(5006, Platine_Basse_VD.ObjectId))
-            TbDonnee.Add(New TypedValue(5006, Platine_Basse_EL.ObjectId))
+            TbDonnee.Add(New TypedValue(LispDataType.ObjectId, Platine_Basse_VD.ObjectId))
+            TbDonnee.Add(New TypedValue(LispDataType.ObjectId, Platine_Basse_EL.ObjectId))
 
 
-            TbDonnee.Add(New TypedValue(5009, Plt_Bas_PT_Usi1))
-            TbDonnee.Add(New TypedValue(5009, Plt_Bas_PT_Usi2))
-            TbDonnee.Add(New TypedValue(5009, Plt_Bas_PT_Usi3))
-            TbDonnee.Add(New TypedValue(5009, Plt_Bas_PT_Usi4))
+            TbDonnee.Add(New TypedValue(LispDataType.Point3d, Plt_Bas_PT_Usi1))
+            TbDonnee.Add(New TypedValue(LispDataType.Point3d, Plt_Bas_PT_Usi2))
+            TbDonnee.Add(New TypedValue(LispDataType.Point3d, Plt_Bas_PT_Usi3))
+            TbDonnee.Add(New TypedValue(LispDataType.Point3d, Plt_Bas_PT_Usi4))
 
-            TbDonnee.Add(New TypedValue(5017))
+            TbDonnee.Add(New TypedValue(LispDataType.ListEnd))
         Else
-            TbDonnee.Add(New TypedValue(5016))
-            TbDonnee.Add(New TypedValue(5005, "STD1"))
-            TbDonnee.Add(New TypedValue(5009, Std_Pt_BasMil_El))
+            TbDonnee.Add(New TypedValue(LispDataType.ListBegin))
+            TbDonnee.Add(New TypedValue(LispDataType.Text, "STD1"))
+            TbDonnee.Add(New TypedValue(LispDataType.Point3d, Std_Pt_BasMil_El))
 
-            TbDonnee.Add(New TypedValue(5009, Std_Pt_Bas_VD))
+            TbDonnee.Add(New TypedValue(LispDataType.Point3d, Std_Pt_Bas_VD))
 
-            TbDonnee.Add(New TypedValue(5017))
+            TbDonnee.Add(New TypedValue(LispDataType.ListEnd))
         End If
 
 
         ' This flag picks PLT2 or STD2. The section written has to match the branch taken when the
         ' upper plate was moved, since only that branch's ids and points were updated.
         If ColParams("S_FIX_PLT_HT_FLG-2") Then
-            TbDonnee.Add(New TypedValue(5016))
-            TbDonnee.Add(New TypedValue(5005, "PLT2"))
-            TbDonnee.Add(New TypedValue(5006, Platine_Haute_VD.ObjectId))
-            TbDonnee.Add(New TypedValue(5006, Platine_Haute_EL.ObjectId))
+            TbDonnee.Add(New TypedValue(LispDataType.ListBegin))
+            TbDonnee.Add(New TypedValue(LispDataType.Text, "PLT2"))
+            TbDonnee.Add(New TypedValue(LispDataType.ObjectId, Platine_Haute_VD.ObjectId))
+            TbDonnee.Add(New TypedValue(LispDataType.ObjectId, Platine_Haute_EL.ObjectId))
 
-            TbDonnee.Add(New TypedValue(5009, Plt_Hte_PT_Usi1))
-            TbDonnee.Add(New TypedValue(5009, Plt_Hte_PT_Usi2))
-            TbDonnee.Add(New TypedValue(5009, Plt_Hte_PT_Usi3))
-            TbDonnee.Add(New TypedValue(5009, Plt_Hte_PT_Usi4))
+            TbDonnee.Add(New TypedValue(LispDataType.Point3d, Plt_Hte_PT_Usi1))
+            TbDonnee.Add(New TypedValue(LispDataType.Point3d, Plt_Hte_PT_Usi2))
+            TbDonnee.Add(New TypedValue(LispDataType.Point3d, Plt_Hte_PT_Usi3))
+            TbDonnee.Add(New TypedValue(LispDataType.Point3d, Plt_Hte_PT_Usi4))
 
 
-            TbDonnee.Add(New TypedValue(5017))
+            TbDonnee.Add(New TypedValue(LispDataType.ListEnd))
         Else
-            TbDonnee.Add(New TypedValue(5016))
-            TbDonnee.Add(New TypedValue(5005, "STD2"))
-            TbDonnee.Add(New TypedValue(5009, Std_Pt_HautMil_El))
+            TbDonnee.Add(New TypedValue(LispDataType.ListBegin))
+            TbDonnee.Add(New TypedValue(LispDataType.Text, "STD2"))
+            TbDonnee.Add(New TypedValue(LispDataType.Point3d, Std_Pt_HautMil_El))
 
-            TbDonnee.Add(New TypedValue(5009, Std_Pt_Haut_VD))
+            TbDonnee.Add(New TypedValue(LispDataType.Point3d, Std_Pt_Haut_VD))
 
-            TbDonnee.Add(New TypedValue(5017))
+            TbDonnee.Add(New TypedValue(LispDataType.ListEnd))
         End If
 
 
-        TbDonnee.Add(New TypedValue(5017))
-        TbDonnee.Add(New TypedValue(5017))
+        TbDonnee.Add(New TypedValue(LispDataType.ListEnd))
+        TbDonnee.Add(New TypedValue(LispDataType.ListEnd))
 
 
         'on fait la res buff pour les textes et les supports
 
         If Not ColElLFfoul.Count = 1 Then
-            TbDonnee.Add(New TypedValue(5016))
-            TbDonnee.Add(New TypedValue(5016))
-            TbDonnee.Add(New TypedValue(5005, "TXT"))
+            TbDonnee.Add(New TypedValue(LispDataType.ListBegin))
+            TbDonnee.Add(New TypedValue(LispDataType.ListBegin))
+            TbDonnee.Add(New TypedValue(LispDataType.Text, "TXT"))
 
-            TbDonnee.Add(New TypedValue(5017))
+            TbDonnee.Add(New TypedValue(LispDataType.ListEnd))
 
-            TbDonnee.Add(New TypedValue(5016))
-            TbDonnee.Add(New TypedValue(5009, Txt_Raid_Nb))
-            TbDonnee.Add(New TypedValue(5009, Txt_Raid))
-            TbDonnee.Add(New TypedValue(5009, Txt_Lim_EXT))
-            TbDonnee.Add(New TypedValue(5009, Txt_Lim_INT))
+            TbDonnee.Add(New TypedValue(LispDataType.ListBegin))
+            TbDonnee.Add(New TypedValue(LispDataType.Point3d, Txt_Raid_Nb))
+            TbDonnee.Add(New TypedValue(LispDataType.Point3d, Txt_Raid))
+            TbDonnee.Add(New TypedValue(LispDataType.Point3d, Txt_Lim_EXT))
+            TbDonnee.Add(New TypedValue(LispDataType.Point3d, Txt_Lim_INT))
 
-            TbDonnee.Add(New TypedValue(5009, Txt_Lim_SUP))
-            TbDonnee.Add(New TypedValue(5009, Txt_Lim_INF))
-            TbDonnee.Add(New TypedValue(5009, Txt_Gab_Ext))
-            TbDonnee.Add(New TypedValue(5009, Txt_Gab_Int))
+            TbDonnee.Add(New TypedValue(LispDataType.Point3d, Txt_Lim_SUP))
+            TbDonnee.Add(New TypedValue(LispDataType.Point3d, Txt_Lim_INF))
+            TbDonnee.Add(New TypedValue(LispDataType.Point3d, Txt_Gab_Ext))
+            TbDonnee.Add(New TypedValue(LispDataType.Point3d, Txt_Gab_Int))
 
 
-            TbDonnee.Add(New TypedValue(5017))
-            TbDonnee.Add(New TypedValue(5017))
+            TbDonnee.Add(New TypedValue(LispDataType.ListEnd))
+            TbDonnee.Add(New TypedValue(LispDataType.ListEnd))
 
         End If
 
 
         ' The SUP group is always written. A support of order Palier carries only its NUMERO list,
         ' while the others also add PL_SUPDEP, LG_DOSMARCHE, LG_NEZMARCHE and PTMCVC.
-        TbDonnee.Add(New TypedValue(5016))
-        TbDonnee.Add(New TypedValue(5016))
-        TbDonnee.Add(New TypedValue(5005, "SUP"))
-        TbDonnee.Add(New TypedValue(5017))
+        TbDonnee.Add(New TypedValue(LispDataType.ListBegin))
+        TbDonnee.Add(New TypedValue(LispDataType.ListBegin))
+        TbDonnee.Add(New TypedValue(LispDataType.Text, "SUP"))
+        TbDonnee.Add(New TypedValue(LispDataType.ListEnd))
 
         For Each supportdeP In ColSupportDep.Values
 
-            TbDonnee.Add(New TypedValue(5016))
-            TbDonnee.Add(New TypedValue(5016))
+            TbDonnee.Add(New TypedValue(LispDataType.ListBegin))
+            TbDonnee.Add(New TypedValue(LispDataType.ListBegin))
 
-            TbDonnee.Add(New TypedValue(5005, "NUMERO"))
+            TbDonnee.Add(New TypedValue(LispDataType.Text, "NUMERO"))
 
-            TbDonnee.Add(New TypedValue(5010, supportdeP.Numero))
+            TbDonnee.Add(New TypedValue(LispDataType.Int32, supportdeP.Numero))
 
-            TbDonnee.Add(New TypedValue(5010, supportdeP.Ordre))
-            TbDonnee.Add(New TypedValue(5017))
+            TbDonnee.Add(New TypedValue(LispDataType.Int32, supportdeP.Ordre))
+            TbDonnee.Add(New TypedValue(LispDataType.ListEnd))
             If Not supportdeP.Ordre = LimonCentral.Ordre.Palier Then
 
 
-                TbDonnee.Add(New TypedValue(5016))
-                TbDonnee.Add(New TypedValue(5005, "PL_SUPDEP"))
+                TbDonnee.Add(New TypedValue(LispDataType.ListBegin))
+                TbDonnee.Add(New TypedValue(LispDataType.Text, "PL_SUPDEP"))
 
-                TbDonnee.Add(New TypedValue(5006, supportdeP.ObjID_Pl_Sup_Déplié))
-                TbDonnee.Add(New TypedValue(5017))
+                TbDonnee.Add(New TypedValue(LispDataType.ObjectId, supportdeP.ObjID_Pl_Sup_Déplié))
+                TbDonnee.Add(New TypedValue(LispDataType.ListEnd))
 
-                TbDonnee.Add(New TypedValue(5016))
-                TbDonnee.Add(New TypedValue(5005, "LG_DOSMARCHE"))
+                TbDonnee.Add(New TypedValue(LispDataType.ListBegin))
+                TbDonnee.Add(New TypedValue(LispDataType.Text, "LG_DOSMARCHE"))
 
-                TbDonnee.Add(New TypedValue(5006, supportdeP.ObjID_Lg_Dm1))
-                TbDonnee.Add(New TypedValue(5006, supportdeP.ObjID_Lg_Dm2))
+                TbDonnee.Add(New TypedValue(LispDataType.ObjectId, supportdeP.ObjID_Lg_Dm1))
+                TbDonnee.Add(New TypedValue(LispDataType.ObjectId, supportdeP.ObjID_Lg_Dm2))
 
-                TbDonnee.Add(New TypedValue(5004, supportdeP.VC_Ang_Plis_Dos))
-                TbDonnee.Add(New TypedValue(5017))
+                TbDonnee.Add(New TypedValue(LispDataType.Angle, supportdeP.VC_Ang_Plis_Dos))
+                TbDonnee.Add(New TypedValue(LispDataType.ListEnd))
 
-                TbDonnee.Add(New TypedValue(5016))
-                TbDonnee.Add(New TypedValue(5005, "LG_NEZMARCHE"))
+                TbDonnee.Add(New TypedValue(LispDataType.ListBegin))
+                TbDonnee.Add(New TypedValue(LispDataType.Text, "LG_NEZMARCHE"))
 
-                TbDonnee.Add(New TypedValue(5006, supportdeP.ObjID_Lg_Nm1))
-                TbDonnee.Add(New TypedValue(5006, supportdeP.ObjID_Lg_Nm2))
+                TbDonnee.Add(New TypedValue(LispDataType.ObjectId, supportdeP.ObjID_Lg_Nm1))
+                TbDonnee.Add(New TypedValue(LispDataType.ObjectId, supportdeP.ObjID_Lg_Nm2))
 
-                TbDonnee.Add(New TypedValue(5004, supportdeP.VC_Ang_Plis_Nez))
-                TbDonnee.Add(New TypedValue(5017))
+                TbDonnee.Add(New TypedValue(LispDataType.Angle, supportdeP.VC_Ang_Plis_Nez))
+                TbDonnee.Add(New TypedValue(LispDataType.ListEnd))
 
-                TbDonnee.Add(New TypedValue(5016))
-                TbDonnee.Add(New TypedValue(5005, "PTMCVC"))
+                TbDonnee.Add(New TypedValue(LispDataType.ListBegin))
+                TbDonnee.Add(New TypedValue(LispDataType.Text, "PTMCVC"))
                 ' PTMCVC is the centre of the extents of Pl_MarcheVC after the move.
-                TbDonnee.Add(New TypedValue(5009, Ces_Geometrie.Ces_Trigonométrique.Calcul_Pt_Milieu(supportdeP.Pl_MarcheVC.GeometricExtents)))
-                TbDonnee.Add(New TypedValue(5017))
+                TbDonnee.Add(New TypedValue(LispDataType.Point3d, Ces_Geometrie.Ces_Trigonométrique.Calcul_Pt_Milieu(supportdeP.Pl_MarcheVC.GeometricExtents)))
+                TbDonnee.Add(New TypedValue(LispDataType.ListEnd))
             End If
-            TbDonnee.Add(New TypedValue(5017))
+            TbDonnee.Add(New TypedValue(LispDataType.ListEnd))
         Next
 
-        TbDonnee.Add(New TypedValue(5017))
+        TbDonnee.Add(New TypedValue(LispDataType.ListEnd))
 
 
         Return TbDonnee

@@ -49,7 +49,7 @@ Partial Public Class LimonCentral
             If TypeOf Cur3 Is Curve Then
                 Dim Cur4 As Curve = DirectCast(Cur3, Curve)
                 ' Turning by π/2 - Angle lines the first segment up with +Y.
-                Cur4.TransformBy(Matrix3d.Rotation(Math.PI / 2 - Angle, New Vector3d(0, 0, 1), New Point3d(PtAppliRotation.X, PtAppliRotation.Y, 0)))
+                Cur4.TransformBy(Matrix3d.Rotation(Math.PI / 2 - Angle, Vector3d.ZAxis, New Point3d(PtAppliRotation.X, PtAppliRotation.Y, 0)))
             End If
         Next
 
@@ -217,8 +217,8 @@ Partial Public Class LimonCentral
         Dim ValTyp As TypedValue()
         Dim Index_RB As Integer = 3
         ValTyp = Rb.AsArray()
-        If ValTyp(0).TypeCode = 5016 Then
-            While ValTyp(Index_RB - 1).TypeCode <> 5017
+        If ValTyp(0).TypeCode = LispDataType.ListBegin Then
+            While ValTyp(Index_RB - 1).TypeCode <> LispDataType.ListEnd
                 ' After the 5016 marker, each parameter takes four entries, with the name at
                 ' Index_RB and its value right after. Reading stops when the entry just before
                 ' Index_RB is 5017. A repeated name makes Dictionary.Add throw.

@@ -27,9 +27,8 @@ Public Class myCommandes
             'Open the Block table record Model space for write
             Dim acBlkTblRec As BlockTableRecord = acTrans.GetObject(acBlkTbl(BlockTableRecord.ModelSpace), OpenMode.ForWrite)
             Dim sJustifications() As String = {"Left", "Center", "Right"}
-            ' Cast to TextHorizontalMode these give TextLeft, TextCenter and TextRight, matching
-            ' the strings above by position.
-            Dim iHorizontalModes() As Integer = {0, 1, 2}
+            ' The horizontal modes match the strings above by position.
+            Dim acHorizontalModes() As TextHorizontalMode = {TextHorizontalMode.TextLeft, TextHorizontalMode.TextCenter, TextHorizontalMode.TextRight}
             ' Each text starts 3 units above the previous one: y = 3, 6 and 9.
             Dim ptStart As New Point3d(3, 3, 0)
             Dim ptAlign As Point3d = ptStart
@@ -40,7 +39,7 @@ Public Class myCommandes
                 acDBText.Position = ptStart
                 acDBText.Height = 0.5
                 acDBText.TextString = sTempStr
-                acDBText.HorizontalMode = iHorizontalModes(iIndex)
+                acDBText.HorizontalMode = acHorizontalModes(iIndex)
                 ' Left text is placed by Position; the other horizontal modes are placed by
                 ' AlignmentPoint, so it must be set for them.
                 If acDBText.HorizontalMode <> TextHorizontalMode.TextLeft Then

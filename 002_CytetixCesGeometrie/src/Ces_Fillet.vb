@@ -64,9 +64,10 @@ Public Class Ces_Fillet
 
                 Dim pc As New Point3dCollection()
                 Dim ptrZero As System.IntPtr
-                ' Mode 0 keeps only points that lie on both segments. Parallel lines, collinear
-                ' lines and segments that do not reach each other all give a count other than 1.
-                L1.IntersectWith(L2, 0, pc, ptrZero, ptrZero)
+                ' OnBothOperands keeps only points that lie on both segments. Parallel lines,
+                ' collinear lines and segments that do not reach each other all give a count other
+                ' than 1.
+                L1.IntersectWith(L2, Intersect.OnBothOperands, pc, ptrZero, ptrZero)
 
                 If pc.Count <> 1 Then
                     Autodesk.AutoCAD.ApplicationServices.Application.ShowAlertDialog("Lines are colinear or does not intersects")
@@ -150,7 +151,7 @@ Public Class Ces_Fillet
 
             Dim pc As New Point3dCollection()
             Dim ptrZero As System.IntPtr
-            L1.IntersectWith(L2, 0, pc, ptrZero, ptrZero)
+            L1.IntersectWith(L2, Intersect.OnBothOperands, pc, ptrZero, ptrZero)
 
             If pc.Count <> 1 Then
                 Autodesk.AutoCAD.ApplicationServices.Application.ShowAlertDialog("Lines are colinear or does not intersects")

@@ -35,8 +35,7 @@ Public Class Ces_Trigonométrique
     ''' pi/2.
     ''' </summary>
     Public Shared Function AngleFromX(ByVal pt1 As Point3d, ByVal pt2 As Point3d) As Double
-        Dim pt As New Point3d(0, 0, 0)
-        Dim plan As New Plane(pt, New Vector3d(0, 0, 1))
+        Dim plan As New Plane(Point3d.Origin, Vector3d.ZAxis)
         Dim vect As Vector3d = pt2 - pt1
         Dim val As Double = vect.AngleOnPlane(plan)
         Return val

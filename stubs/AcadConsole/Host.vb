@@ -194,8 +194,8 @@ Partial Public Class Host
             Dim text As String = LispText(values)
             Dim top As Integer = 0, depth As Integer = 0
             For Each v In values
-                If depth = 0 AndAlso v.TypeCode <> 5017 AndAlso v.TypeCode <> 5018 Then top += 1
-                depth += If(v.TypeCode = 5016, 1, If(v.TypeCode = 5017 OrElse v.TypeCode = 5018, -1, 0))
+                If depth = 0 AndAlso v.TypeCode <> LispDataType.ListEnd AndAlso v.TypeCode <> LispDataType.DottedPair Then top += 1
+                depth += If(v.TypeCode = LispDataType.ListBegin, 1, If(v.TypeCode = LispDataType.ListEnd OrElse v.TypeCode = LispDataType.DottedPair, -1, 0))
             Next
             _out.WriteLine(If(top > 1, "(" & text & ")", If(text = "", "nil", text)))
         Else
@@ -209,7 +209,7 @@ Partial Public Class Host
         Dim token As String = _tokens(_at)
         _at += 1
         If token = "'" Then Return ReadItem()
-        If token.StartsWith("""") Then Return New List(Of TypedValue) From {New TypedValue(5005, Regex.Unescape(token.Substring(1, token.Length - 2)))}
+        If token.StartsWith("""") Then Return New List(Of TypedValue) From {New TypedValue(LispDataType.Text, Regex.Unescape(token.Substring(1, token.Length - 2)))}
         If token <> "(" Then Return New List(Of TypedValue) From {Scalar(token)}
         Dim head As String = If(_at < _tokens.Count, _tokens(_at).ToLowerInvariant(), "")
         If head = "ent" OrElse head = "fence" Then
@@ -221,8 +221,8 @@ Partial Public Class Host
             End While
             _at += 1
             Dim points As List(Of Point3d) = Enumerable.Range(0, numbers.Count \ 2).Select(Function(i) New Point3d(numbers(2 * i), numbers(2 * i + 1), 0)).ToList()
-            If head = "ent" Then Return New List(Of TypedValue) From {New TypedValue(5006, Document.Editor.Pick(points(0)))}
-            Return New List(Of TypedValue) From {New TypedValue(5007, Fence(points))}
+            If head = "ent" Then Return New List(Of TypedValue) From {New TypedValue(LispDataType.ObjectId, Document.Editor.Pick(points(0)))}
+            Return New List(Of TypedValue) From {New TypedValue(LispDataType.SelectionSet, Fence(points))}
         End If
         If head = "list" Then _at += 1
         Dim items As New List(Of List(Of TypedValue))
@@ -235,24 +235,24 @@ Partial Public Class Host
             items.Add(ReadItem())
         End While
         _at += 1
-        If Not dotted AndAlso items.Count = 3 AndAlso items.All(Function(i) i.Count = 1 AndAlso (i(0).TypeCode = 5001 OrElse i(0).TypeCode = 5010)) Then
+        If Not dotted AndAlso items.Count = 3 AndAlso items.All(Function(i) i.Count = 1 AndAlso (i(0).TypeCode = LispDataType.Double OrElse i(0).TypeCode = LispDataType.Int32)) Then
             Dim c As Double() = items.Select(Function(i) Convert.ToDouble(i(0).Value, Inv)).ToArray()
-            Return New List(Of TypedValue) From {New TypedValue(5009, New Point3d(c(0), c(1), c(2)))}
+            Return New List(Of TypedValue) From {New TypedValue(LispDataType.Point3d, New Point3d(c(0), c(1), c(2)))}
         End If
-        Dim list As New List(Of TypedValue) From {New TypedValue(5016)}
+        Dim list As New List(Of TypedValue) From {New TypedValue(LispDataType.ListBegin)}
         For Each i In items
             list.AddRange(i)
         Next
-        list.Add(New TypedValue(If(dotted, 5018, 5017)))
+        list.Add(New TypedValue(If(dotted, LispDataType.DottedPair, LispDataType.ListEnd)))
         Return list
     End Function
 
     Private Shared Function Scalar(token As String) As TypedValue
         Dim i As Integer, d As Double
-        If Integer.TryParse(token, NumberStyles.AllowLeadingSign, Inv, i) Then Return New TypedValue(5010, i)
-        If Double.TryParse(token, NumberStyles.Float, Inv, d) Then Return New TypedValue(5001, d)
-        If token.Equals("nil", StringComparison.OrdinalIgnoreCase) Then Return New TypedValue(5019)
-        If token.Equals("T", StringComparison.OrdinalIgnoreCase) Then Return New TypedValue(5021)
+        If Integer.TryParse(token, NumberStyles.AllowLeadingSign, Inv, i) Then Return New TypedValue(LispDataType.Int32, i)
+        If Double.TryParse(token, NumberStyles.Float, Inv, d) Then Return New TypedValue(LispDataType.Double, d)
+        If token.Equals("nil", StringComparison.OrdinalIgnoreCase) Then Return New TypedValue(LispDataType.Nil)
+        If token.Equals("T", StringComparison.OrdinalIgnoreCase) Then Return New TypedValue(LispDataType.T_atom)
         Throw New FormatException("bad argument: " & token)
     End Function
 
@@ -278,17 +278,17 @@ Partial Public Class Host
         Dim sb As New StringBuilder()
         Dim lastAtom As Integer = 0
         For Each v In values
-            If v.TypeCode = 5017 OrElse v.TypeCode = 5018 Then
-                If v.TypeCode = 5018 Then sb.Insert(lastAtom, ". ")
+            If v.TypeCode = LispDataType.ListEnd OrElse v.TypeCode = LispDataType.DottedPair Then
+                If v.TypeCode = LispDataType.DottedPair Then sb.Insert(lastAtom, ". ")
                 sb.Append(")")
                 Continue For
             End If
             If sb.Length > 0 AndAlso sb(sb.Length - 1) <> "("c Then sb.Append(" ")
             lastAtom = sb.Length
             Select Case v.TypeCode
-                Case 5016 : sb.Append("(")
-                Case 5019 : sb.Append("nil")
-                Case 5021 : sb.Append("T")
+                Case LispDataType.ListBegin : sb.Append("(")
+                Case LispDataType.Nil : sb.Append("nil")
+                Case LispDataType.T_atom : sb.Append("T")
                 Case Else : sb.Append(Atom(v.Value))
             End Select
         Next

@@ -17,6 +17,22 @@ Namespace Autodesk.AutoCAD.Runtime
         NoIntersections = 132
     End Enum
 
+    ' The type codes of a ResultBuffer's values that AutoLISP exchanges.
+    Public Enum LispDataType
+        [Double] = 5001
+        Angle = 5004
+        Text = 5005
+        ObjectId = 5006
+        SelectionSet = 5007
+        Point3d = 5009
+        Int32 = 5010
+        ListBegin = 5016
+        ListEnd = 5017
+        DottedPair = 5018
+        Nil = 5019
+        T_atom = 5021
+    End Enum
+
     Public Class Exception
         Inherits System.Exception
 

@@ -1,6 +1,7 @@
 ' CalculLimonCentral as a user runs it from the console (the example scripts), then the rules its
 ' treads in section, bent supports and unfolded supports rest on.
 Imports System.IO
+Imports Autodesk.AutoCAD.Runtime
 Imports AcadConsole
 Imports Cytetix.Application
 
@@ -22,11 +23,11 @@ Public Class LimonCentralTests
         Dim stack As New Stack(Of List(Of Object))
         stack.Push(New List(Of Object))
         For Each v In CType(host.LastResult, ResultBuffer).AsArray()
-            If v.TypeCode = 5016 Then
+            If v.TypeCode = LispDataType.ListBegin Then
                 Dim l As New List(Of Object)
                 stack.Peek().Add(l)
                 stack.Push(l)
-            ElseIf v.TypeCode = 5017 Then
+            ElseIf v.TypeCode = LispDataType.ListEnd Then
                 stack.Pop()
             Else
                 stack.Peek().Add(v.Value)
