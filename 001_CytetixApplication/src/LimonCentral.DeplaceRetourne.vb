@@ -234,31 +234,31 @@ Partial Public Class LimonCentral
 
         'passer le profil
 
-        Dim colprodiinverse As DBObjectCollection = New DBObjectCollection
+        Dim colprofil As DBObjectCollection = New DBObjectCollection
 
-        For Each objalrgirprofinv As DBObject In dbColMarchLgfoul
-            If TypeOf (objalrgirprofinv) Is Curve Then
+        For Each objprofil As DBObject In dbColMarchLgfoul
+            If TypeOf (objprofil) Is Curve Then
                 ' Foul is left out of both the move and the new collection, so after the swap
                 ' below dbColMarchLgfoul no longer contains it.
-                If Not Foul.Equals(objalrgirprofinv) Then
+                If Not Foul.Equals(objprofil) Then
 
-                    Dim cuvealrgirprofinv As Curve = objalrgirprofinv
-                    cuvealrgirprofinv.TransformBy(MatDeplacement)
-                    colprodiinverse.Add(cuvealrgirprofinv)
-                    objpolymarchdep.Add(cuvealrgirprofinv)
+                    Dim curveprofil As Curve = objprofil
+                    curveprofil.TransformBy(MatDeplacement)
+                    colprofil.Add(curveprofil)
+                    objpolymarchdep.Add(curveprofil)
                     ' Each curve is appended after being moved, which assumes none of them is
                     ' already in the database.
-                    BlcTabRec.AppendEntity(cuvealrgirprofinv)
-                    Trans.AddNewlyCreatedDBObject(cuvealrgirprofinv, True)
+                    BlcTabRec.AppendEntity(curveprofil)
+                    Trans.AddNewlyCreatedDBObject(curveprofil, True)
                 End If
 
             End If
         Next
 
-        ' Clearing the old collection does not touch colprodiinverse, which becomes the new
+        ' Clearing the old collection does not touch colprofil, which becomes the new
         ' dbColMarchLgfoul holding only the moved curves.
         dbColMarchLgfoul.Clear()
-        dbColMarchLgfoul = colprodiinverse
+        dbColMarchLgfoul = colprofil
 
         Dim objcolbf As DBObjectCollection = New DBObjectCollection
 
@@ -309,21 +309,21 @@ Partial Public Class LimonCentral
                 ' The hatch is added to the database before Associative and AppendLoop are set, so
                 ' the associative link to the boundary can be recorded. EvaluateHatch comes last,
                 ' once pattern and loop are in place.
-                Dim hacthobjbar As New Hatch
-                BlcTabRec.AppendEntity(hacthobjbar)
-                Trans.AddNewlyCreatedDBObject(hacthobjbar, True)
-                hacthobjbar.Associative = True
-                hacthobjbar.PatternScale = 5
+                Dim hatchobjbar As New Hatch
+                BlcTabRec.AppendEntity(hatchobjbar)
+                Trans.AddNewlyCreatedDBObject(hatchobjbar, True)
+                hatchobjbar.Associative = True
+                hatchobjbar.PatternScale = 5
 
-                hacthobjbar.ColorIndex = 6
-                hacthobjbar.SetHatchPattern(HatchPatternType.PreDefined, "ANSI31")
-                hacthobjbar.AppendLoop(HatchLoopTypes.Default, collol)
-                hacthobjbar.EvaluateHatch(True)
+                hatchobjbar.ColorIndex = 6
+                hatchobjbar.SetHatchPattern(HatchPatternType.PreDefined, "ANSI31")
+                hatchobjbar.AppendLoop(HatchLoopTypes.Default, collol)
+                hatchobjbar.EvaluateHatch(True)
 
 
             ElseIf TypeOf (objcurve) Is Line Then
-                Dim Ligndrout As Line = objcurve
-                colVD.Add(Ligndrout.StartPoint, Ligndrout.EndPoint)
+                Dim Lignedroite As Line = objcurve
+                colVD.Add(Lignedroite.StartPoint, Lignedroite.EndPoint)
             End If
         Next
 

@@ -202,9 +202,9 @@ Partial Public Class LimonCentral
 
     'Dessin de la ligne sous les Marches.
     Public Function Dessine_Ligne_Sous_Marches(ByRef Trans As Transaction, ByRef BlcTabRec As BlockTableRecord, ByVal NbMarche As Integer, ByVal Pt_Base As Point3d, ByVal Giron As Double, colparams As Dictionary(Of String, Object)) As Line
-        Dim aa As New Vector3d(Giron, colparams("S_LIM_DIST_DES_MAR"), 0)
+        Dim VectMarche As New Vector3d(Giron, colparams("S_LIM_DIST_DES_MAR"), 0)
         ' Example: Giron 250, rise 180 and 3 steps from (0,0) end at (750,540).
-        Dim PointArrivée As Point3d = Pt_Base.Add(aa * NbMarche)
+        Dim PointArrivée As Point3d = Pt_Base.Add(VectMarche * NbMarche)
         ' Not appended to BlcTabRec; the caller owns the line and must add or dispose it.
         Dim NewLigne As New Line(Pt_Base, PointArrivée)
         Return NewLigne

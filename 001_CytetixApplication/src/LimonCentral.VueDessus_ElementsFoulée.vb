@@ -104,7 +104,6 @@ Partial Public Class LimonCentral
                 Dim ElemArcFl As ArcFl = DirectCast(ColElLFfoul(i), ArcFl)
                 Dim Epaisse_Jeu_raid As Double = ColParams("S_LIM_JEURAID")
                 Dim Prof_Lg_raid As Double = 0
-                Dim DroiteGab_Inf_CalLgEp As New Line(ElemArcFl.Pt_Amorce_00_HG, ElemArcFl.Pt_Amorce_00_HD)
                 Dim DroiteGab_Inf_HorEp As New Line(ElemArcFl.Pt_Amorce_00_BG, ElemArcFl.Pt_Amorce_00_BD)
                 Dim DroiteArc_Int_VerPrlAxe As New Line(ElemArcFl.Pt_Amorce_00_BG, ElemArcFl.Pt_Amorce_00_HG)
                 ' The offset side depends on the direction of the line, from Pt_Amorce_00_BG to
