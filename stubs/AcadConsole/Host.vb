@@ -14,7 +14,7 @@ Partial Public Class Host
     Public Shared ReadOnly PlugIns As String() = {"CytetixCesGeometrie.dll", "CytetixApplication.dll"}
     Private Shared ReadOnly Inv As CultureInfo = CultureInfo.InvariantCulture
 
-    ' By global name; a command also by its group name and by "group.name".
+    ' A command by its global name and by "group.name"; a LISP function by its name.
     Public ReadOnly Property Commands As New Dictionary(Of String, MethodInfo)(StringComparer.OrdinalIgnoreCase)
     Public ReadOnly Property LispFunctions As New Dictionary(Of String, MethodInfo)(StringComparer.OrdinalIgnoreCase)
     Public ReadOnly Property Document As Document
@@ -108,10 +108,6 @@ Partial Public Class Host
         Loop
         If Not listed Then _out.Write(Listing())
         Return _out.ToString()
-    End Function
-
-    Public Shared Function RunScript(script As String) As String
-        Return New Host().Run(script)
     End Function
 
     ' The next line of the script that is not a comment, untrimmed; Nothing at its end.
