@@ -346,8 +346,8 @@ Partial Public Class LimonCentral
                         Dim ColSecCar1 As DBObjectCollection = MyLine.GetOffsetCurves(-(S_LIM_GARD_HTE - S_FIX_PLT_EP))
                         MyLg.OffSet_Der_Lg_Jeu_Haut = ColSecCar1.Item(0)
                     Else
-                        Dim S_FIX_PLT_EP As Double = ColParams.Item("S_STD_EP")
-                        Dim ColSecCar1 As DBObjectCollection = MyLine.GetOffsetCurves(-(S_LIM_GARD_HTE - S_FIX_PLT_EP))
+                        Dim S_STD_EP As Double = ColParams.Item("S_STD_EP")
+                        Dim ColSecCar1 As DBObjectCollection = MyLine.GetOffsetCurves(-(S_LIM_GARD_HTE - S_STD_EP))
                         MyLg.OffSet_Der_Lg_Jeu_Haut = ColSecCar1.Item(0)
                     End If
                 End If

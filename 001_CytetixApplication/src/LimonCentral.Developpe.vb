@@ -118,17 +118,14 @@ Partial Public Class LimonCentral
     ''' <summary>
     ''' Same corners for a straight stretch, with every intersection extended both ways.
     ''' </summary>
-    Public Function Calcul_Insertion_Droit(ByRef StrSegDroit As LgFl, ByRef Lg_Sol_JEU_ID As ObjectId, ByVal Type As Ordre) As LgFl
-        Dim Lg_SousMarches1 As Line = Trans.GetObject(Lg_Sol_JEU_ID, OpenMode.ForRead)
-        ' Go by the IDs, not the names: Lg_SousMarches1 is the line passed as Lg_Sol_JEU_ID, and
-        ' Lg_Sol_JEU1 is the class's under-steps clearance line. The parameter hides the field of
-        ' the same name.
-        Dim Lg_Sol_JEU1 As Line = Trans.GetObject(Lg_SousMarchesJEU_ID, OpenMode.ForRead)
+    Public Function Calcul_Insertion_Droit(ByRef StrSegDroit As LgFl, ByRef Lg_Prec As ObjectId, ByVal Type As Ordre) As LgFl
+        Dim Lg_Prec1 As Line = Trans.GetObject(Lg_Prec, OpenMode.ForRead)
+        Dim Lg_SousMarches1 As Line = Trans.GetObject(Lg_SousMarchesJEU_ID, OpenMode.ForRead)
         Dim ColPointInter As New Point3dCollection
         Dim Ptint_HD, Pt_BD, Ptint_HG, Pt_BG As Point3d
         Dim Ptinter As IntPtr = New IntPtr(0)
         Dim Macroptr As IntPtr = New IntPtr(0)
-        Lg_SousMarches1.IntersectWith(Lg_Sol_JEU1, Intersect.ExtendBoth, ColPointInter, Ptinter, Macroptr)
+        Lg_Prec1.IntersectWith(Lg_SousMarches1, Intersect.ExtendBoth, ColPointInter, Ptinter, Macroptr)
         If ColPointInter.Count = 1 Then
             Ptint_HG = ColPointInter(0) : StrSegDroit.Pt_HG = ColPointInter(0)
             ColPointInter = New Point3dCollection
@@ -142,14 +139,14 @@ Partial Public Class LimonCentral
                 Lg_OffSet_Der_Lg_Jeu_Haut = Trans.GetObject(StrSegDroit.Lg_Fin, OpenMode.ForRead)
             End If
 
-            Lg_Sol_JEU1.IntersectWith(Lg_OffSet_Der_Lg_Jeu_Haut, Intersect.ExtendBoth, ColPointInter, Ptinter, Macroptr)
+            Lg_SousMarches1.IntersectWith(Lg_OffSet_Der_Lg_Jeu_Haut, Intersect.ExtendBoth, ColPointInter, Ptinter, Macroptr)
             If ColPointInter.Count = 1 Then
                 Ptint_HD = ColPointInter(0) : StrSegDroit.Pt_HD = ColPointInter(0)
                 Dim Lg_Decal_Lg_Haut As New Line(Ptint_HG, Ptint_HD)
                 Dim tObjC As DBObjectCollection = Lg_Decal_Lg_Haut.GetOffsetCurves(-Prof_Ht)
                 Dim Lg_Decal_Lg_Haut1 As Line = tObjC(0)
                 ColPointInter = New Point3dCollection
-                Lg_Decal_Lg_Haut1.IntersectWith(Lg_SousMarches1, Intersect.ExtendBoth, ColPointInter, Ptinter, Macroptr)
+                Lg_Decal_Lg_Haut1.IntersectWith(Lg_Prec1, Intersect.ExtendBoth, ColPointInter, Ptinter, Macroptr)
                 If ColPointInter.Count = 1 Then
                     Pt_BG = ColPointInter(0) : StrSegDroit.Pt_BG = ColPointInter(0)
                     ColPointInter = New Point3dCollection
