@@ -79,7 +79,7 @@ Partial Public Class LimonCentral
 
     Private Foul As Curve 'Ligne de foulée
 
-    Private Raid_Coef As Long 'Permet de savoir si l'on dessine en Vue de dessus où à l'envers
+    Private Raid_Coef As Long 'Degrés de tournant par raidisseur
 
     Property RetourRB As ResultBuffer
         Get
